@@ -1,4 +1,3 @@
-Imports EnvDTE
 Imports EnvDTE80
 
 Namespace DotNet

@@ -892,7 +892,7 @@ Public Module HeaderTools
 
             reportPane.OutputString("This Solution " + CType(_ApplicationObjects.DTE.Solution, EnvDTE.Solution).FullName + " has " + numProjects.ToString + " projects" + vbCr)
 
-            ShowProjList(showProjList, numProjects, space, userProjectList)
+            HeaderTools.ShowProjList(showProjList, numProjects, space, userProjectList)
             projectId = SelectProject(userProjectList, numProjects, reportPane)
             If 0 = projectId Then
                 processAllBySpacingTrick = True
@@ -1058,7 +1058,7 @@ Public Module HeaderTools
 
             reportPane.OutputString("This Solution " + CType(_ApplicationObjects.DTE.Solution, EnvDTE.Solution).FullName + " has " + numProjects.ToString + " projects" + vbCr)
 
-            ShowProjList(showProjList, numProjects, space, userProjectList)
+            HeaderTools.ShowProjList(showProjList, numProjects, space, userProjectList)
             projectId = SelectProject(userProjectList, numProjects, reportPane)
             If 0 = projectId Then
                 processAllBySpacingTrick = True
@@ -1485,7 +1485,7 @@ Public Module HeaderTools
 
             reportPane.OutputString("This Solution " + CType(_ApplicationObjects.DTE.Solution, EnvDTE.Solution).FullName + " has " + numProjects.ToString + " projects" + vbCr)
 
-            ShowProjList(showProjList, numProjects, space, userProjectList)
+            HeaderTools.ShowProjList(showProjList, numProjects, space, userProjectList)
             projectId = SelectProject(userProjectList, numProjects, reportPane)
             If 0 = projectId Then
                 processAllBySpacingTrick = True
