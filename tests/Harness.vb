@@ -44,7 +44,9 @@ Public Module Harness
                         input.Text = answer
                         answer = "OK"
                     End If
-                    box.Controls.OfType(Of Button)().First(Function(b) b.Text.Replace("&", "") = answer).PerformClick()
+                    Dim button = box.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = answer)
+                    If button Is Nothing Then Throw New InvalidOperationException("no button " & answer & " in the box " & Dialogs.Last())
+                    button.PerformClick()
                 Next
             End Sub
         timer.Start()

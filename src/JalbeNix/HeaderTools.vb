@@ -1389,7 +1389,7 @@ Public Module HeaderTools
                     dumpPane.OutputString(dummyHArray(i) + " DELETED" + vbCr)
                 End If
 
-                Dim zappedCpp As String = dummyHArray(i) + appName + ".cpp"    'Delete the dummy cpp file
+                Dim zappedCpp As String = dummyHArray(i).Replace(".", "_") + appName + ".cpp"    'Delete the dummy cpp file
                 If File.Exists(zappedCpp) Then
                     File.Delete(zappedCpp)
                     dumpPane.OutputString(zappedCpp + " DELETED" + vbCr)

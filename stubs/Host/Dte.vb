@@ -20,6 +20,8 @@ Public Class Dte
     Public Property ActiveWindow As Window
     ''' <summary>Every address the browser was sent to, in order.</summary>
     Public ReadOnly Navigated As New List(Of String)
+    ''' <summary>True while a compile runs.</summary>
+    Public Building As Boolean
     ''' <summary>What the macro threw, if it failed.</summary>
     Public MacroError As Exception
 
@@ -88,6 +90,14 @@ Public Class Dte
         doc.Activate()
         Return doc
     End Function
+
+    ''' <summary>Build.Compile compiles the active document, which must belong to a loaded project.</summary>
+    Public Sub ExecuteCommand(ByVal command As String, ByVal args As String)
+        If command <> "Build.Compile" Then Throw New ArgumentException("Command """ & command & """ is not available.")
+        Dim item = If(ActiveDocument Is Nothing, Nothing, ActiveDocument.ProjectItem)
+        If item Is Nothing Then Throw New InvalidOperationException("Command ""Build.Compile"" is not available.")
+        item.ContainingProject.VCProject.Compile(item.FullPath, True)
+    End Sub
 
     ''' <summary>Saves every open document with unsaved changes.</summary>
     Public Sub SaveChanged()

@@ -1,0 +1,83 @@
+Imports System.IO
+Imports Xunit
+
+''' <summary>The project tools, each run through the stand-in host's start on a solution made for it.</summary>
+Public Class ProjectJobsTests
+    Private Const Configurations As String =
+        "<ProjectConfiguration Include=""SN PS3 Beta|Win32"" /><ProjectConfiguration Include=""360 Final|Xbox 360"" /><ProjectConfiguration Include=""Debug|Win32"" />"
+
+    ''' <summary>A folder with Game.sln naming game/Game.vcxproj, which holds the given files (path in the project, then text).</summary>
+    Private Shared Function MakeSolution(ByVal ParamArray nameThenText As String()) As String
+        Dim items = String.Join("", Enumerable.Range(0, nameThenText.Length \ 2).Select(
+            Function(i) String.Format("<{0} Include=""{1}"" />", If(nameThenText(2 * i).EndsWith(".h"), "ClInclude", "ClCompile"), nameThenText(2 * i).Replace("/", "\"))))
+        Dim files = nameThenText.Select(Function(s, i) If(i Mod 2 = 0, "game/" & s, s))
+        Return MakeFolder(files.Concat({
+            "Game.sln", "Project(""{8BC9CEB8-8B4A-11D0-8D11-00A0C91BC942}"") = ""Game"", ""game\Game.vcxproj"", ""{6A1D9E33-0B7E-4C59-9F43-6C1D1B0A4F10}""" & vbCrLf & "EndProject" & vbCrLf,
+            "game/Game.vcxproj", "<Project xmlns=""http://schemas.microsoft.com/developer/msbuild/2003""><ItemGroup>" & Configurations & "</ItemGroup><ItemGroup>" & items & "</ItemGroup></Project>"}).ToArray())
+    End Function
+
+    <Fact>
+    Public Sub CompileUnityFileCompilesTheUnityFileThatIncludesTheActiveFile()
+        Dim folder = MakeSolution("src/mesh.cpp", "int mesh() { return 1; }", "_unity/game_unity.cpp", "#include ""../src/mesh.cpp""" & vbLf & "int broken = ;")
+        Dim host = RunMacro("JalbeNix.CompileUnityFile.CompileUnityFile", {}, "--solution", Path.Combine(folder, "Game.sln"), "--open", Path.Combine(folder, "game/src/mesh.cpp"))
+        Dim build = host.OutputWindow.OutputWindowPanes.Item("Build").Text
+        Assert.Contains("game_unity.cpp:2:", build)
+        Assert.EndsWith("Game - 1 error(s), 0 warning(s)" & vbCrLf, build)
+        Assert.Equal({"mesh.cpp"}, host.Documents.List.Select(Function(d) d.Name))
+    End Sub
+
+    <Fact>
+    Public Sub CompileUnityFileCompilesTheActiveFileWithoutUnityFileAndShowsAFailure()
+        Dim folder = MakeSolution("src/mesh.cpp", "int mesh() { return 1; }")
+        Dim host = RunMacro("JalbeNix.CompileUnityFile.CompileUnityFile", {}, "--solution", Path.Combine(folder, "Game.sln"), "--open", Path.Combine(folder, "game/src/mesh.cpp"))
+        Assert.Equal("Game - 0 error(s), 0 warning(s)" & vbCrLf, host.OutputWindow.OutputWindowPanes.Item("Build").Text)
+        RunMacro("JalbeNix.CompileUnityFile.CompileUnityFile", {}, "--solution", Path.Combine(folder, "Game.sln"))
+        Assert.Single(Dialogs)
+    End Sub
+
+    <Fact>
+    Public Sub HeaderCompilerReportsHeadersThatDoNotCompileAlone()
+        Dim folder = MakeSolution("src/mesh.h", "#include <vector>" & vbLf & "struct Mesh { std::vector<int> v; };", "src/broken.h", "struct Broken { Missing m; };", "src/main.cpp", "int main() { return 0; }")
+        Dim host = RunMacro("JalbeNix.HeaderTools.HeaderCompiler", {"OK", "1", ""}, "--solution", Path.Combine(folder, "Game.sln"))
+        Dim report = host.OutputWindow.OutputWindowPanes.Item("Solvitra Report").Text
+        Dim dump = host.OutputWindow.OutputWindowPanes.Item("Solvitra Dump").Text
+        Assert.Contains("User chose project 1 Game", report)
+        Assert.Contains("Compile Failed (1 Headers)" & vbCr & New String("="c, 126) & vbCr & "broken.h ", report)
+        Assert.Matches("Compile Times \(Sorted in milliseconds\)" & vbCr & "=+" & vbCr & "[0-9]+       mesh.h" & vbCr, report)
+        Assert.Contains("FINAL REPORT : 1/2 headers compiled.(1 Failed)", report)
+        Assert.Contains("broken.h Errors**************", dump)
+        Assert.Contains("Missing", dump)
+        Assert.Equal(Path.Combine(folder, "Game.sln"), host.Solution.FullName)
+        Assert.Equal(3, Directory.GetFiles(Path.Combine(folder, "game/src")).Length)
+    End Sub
+
+    <Fact>
+    Public Sub HeaderIncludeZapCommentsOutTheIncludesAHeaderDoesNotNeed()
+        Dim folder = MakeSolution("src/mesh.h", "#ifndef MESH_H" & vbLf & "#include <vector>" & vbLf & "#include <string>" & vbLf & "struct Mesh { std::vector<int> v; };" & vbLf & "#endif" & vbLf)
+        Dim host = RunMacro("JalbeNix.HeaderTools.HeaderIncludeZap", {"OK", "", "", "Yes", "Yes", "OK"}, "--solution", Path.Combine(folder, "Game.sln"))
+        Assert.Equal("#ifndef MESH_H" & vbLf & "#include <vector>" & vbLf & "//?#include <string>" & vbLf & "struct Mesh { std::vector<int> v; };" & vbLf & "#endif" & vbLf,
+                     File.ReadAllText(Path.Combine(folder, "game/src/mesh.h")))
+        Assert.Equal({Path.Combine(folder, "game/src/mesh.h")}, Directory.GetFiles(Path.Combine(folder, "game/src")))
+        Assert.Contains("1/2 includes zapped", host.OutputWindow.OutputWindowPanes.Item("Solvitra Report").Text)
+        File.Delete("T:\headerZap\" & Environment.UserName & ".log")
+    End Sub
+
+    <Fact>
+    Public Sub MissingHeaderGuardsListsHeadersWithoutIfndef()
+        Dim folder = MakeSolution("src/guarded.h", "#ifndef G_H" & vbLf & "#define G_H" & vbLf & "#endif", "src/open.h", "int x;")
+        Dim host = RunMacro("JalbeNix.HeaderTools.MissingHeaderGuards", {"OK", "", ""}, "--solution", Path.Combine(folder, "Game.sln"))
+        Dim report = host.OutputWindow.OutputWindowPanes.Item("Solvitra Report").Text
+        Assert.Contains(Path.Combine(folder, "game/src/open.h") & " has no #ifndef", report)
+        Assert.DoesNotContain("guarded.h has no", report)
+    End Sub
+
+    <Fact>
+    Public Sub ShowFileCodeModelShowsABoxForEachElement()
+        Dim folder = MakeSolution("src/mesh.cpp", "namespace gfx {" & vbLf & "struct Mesh {" & vbLf & "  void Draw(int pass, const char* name);" & vbLf & "};" & vbLf &
+                                  "int Count() { if (true) { return 1; } return 0; }" & vbLf & "}" & vbLf)
+        RunMacro("JalbeNix.HeaderTools.ShowFileCodeModel", {}, "--solution", Path.Combine(folder, "Game.sln"), "--open", Path.Combine(folder, "game/src/mesh.cpp"))
+        Assert.Equal(6, Dialogs.Count)
+        RunMacro("JalbeNix.HeaderTools.ShowFileCodeModel", {}, "--open", Path.Combine(folder, "game/src/mesh.cpp"))
+        Assert.Single(Dialogs)
+    End Sub
+End Class
