@@ -46,6 +46,8 @@ Public Class ProjectJobsTests
         Assert.Matches("Compile Times \(Sorted in milliseconds\)" & vbCr & "=+" & vbCr & "[0-9]+       mesh.h" & vbCr, report)
         Assert.Contains("FINAL REPORT : 1/2 headers compiled.(1 Failed)", report)
         Assert.Contains("broken.h Errors**************", dump)
+        Assert.Contains(" 360 Final|Xbox 360 ", dump)
+        Assert.DoesNotContain("Debug|Win32", dump)
         Assert.Contains("Missing", dump)
         Assert.Equal(Path.Combine(folder, "Game.sln"), host.Solution.FullName)
         Assert.Equal(3, Directory.GetFiles(Path.Combine(folder, "game/src")).Length)
@@ -53,13 +55,29 @@ Public Class ProjectJobsTests
 
     <Fact>
     Public Sub HeaderIncludeZapCommentsOutTheIncludesAHeaderDoesNotNeed()
-        Dim folder = MakeSolution("src/mesh.h", "#ifndef MESH_H" & vbLf & "#include <vector>" & vbLf & "#include <string>" & vbLf & "struct Mesh { std::vector<int> v; };" & vbLf & "#endif" & vbLf)
+        Dim folder = MakeSolution("src/mesh.h", "#include <vector>" & vbLf & "#include <string>" & vbLf & "struct Mesh { std::vector<int> v; };" & vbLf)
         Dim host = RunMacro("JalbeNix.HeaderTools.HeaderIncludeZap", {"OK", "", "", "Yes", "Yes", "OK"}, "--solution", Path.Combine(folder, "Game.sln"))
-        Assert.Equal("#ifndef MESH_H" & vbLf & "#include <vector>" & vbLf & "//?#include <string>" & vbLf & "struct Mesh { std::vector<int> v; };" & vbLf & "#endif" & vbLf,
+        Assert.Equal("#include <vector>" & vbLf & "//?#include <string>" & vbLf & "struct Mesh { std::vector<int> v; };" & vbLf,
                      File.ReadAllText(Path.Combine(folder, "game/src/mesh.h")))
         Assert.Equal({Path.Combine(folder, "game/src/mesh.h")}, Directory.GetFiles(Path.Combine(folder, "game/src")))
         Assert.Contains("1/2 includes zapped", host.OutputWindow.OutputWindowPanes.Item("Solvitra Report").Text)
         File.Delete("T:\headerZap\" & Environment.UserName & ".log")
+    End Sub
+
+    <Fact>
+    Public Sub FileCompilerReportsTheCppFilesThatDoNotCompile()
+        Dim folder = MakeSolution("src/mesh.h", "struct Mesh {};", "src/mesh.cpp", "#include ""src/mesh.h""" & vbLf & "#include <vector>" & vbLf & "Mesh m;",
+                                  "src/broken.cpp", "int broken = ;", "tools/tool.cpp", "int tool;")
+        Dim host = RunMacro("JalbeNix.HeaderTools.FileCompiler", {"OK", "", "mesh broken"}, "--solution", Path.Combine(folder, "Game.sln"))
+        Dim report = host.OutputWindow.OutputWindowPanes.Item("Solvitra Report").Text
+        Dim dump = host.OutputWindow.OutputWindowPanes.Item("Solvitra Dump").Text
+        Assert.Contains("2 .cpp files are to be processed", report)
+        Assert.Contains("Compile Failed (1 Headers)" & vbCr & New String("="c, 126) & vbCr & "broken.cpp ", report)
+        Assert.Matches("Compile Times \(Sorted in milliseconds\)" & vbCr & "=+" & vbCr & "[0-9]+       mesh.cpp" & vbCr & vbCr & "=", report)
+        Assert.Contains("FINAL REPORT : 1/2 headers compiled.(1 Failed)", report)
+        Assert.Contains("mesh.cpp (2 includes: vector src/mesh.h )", dump)
+        Assert.Contains("broken.cpp:1:", dump)
+        Assert.Empty(host.Documents.List)
     End Sub
 
     <Fact>

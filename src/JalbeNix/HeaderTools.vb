@@ -236,8 +236,7 @@ Public Module HeaderTools
                 End If
 
                 _ApplicationObjects.DTE.ActiveDocument.Selection.StartOfLine()
-                _ApplicationObjects.DTE.ActiveDocument.Selection.LineUp()
-                _ApplicationObjects.DTE.ActiveDocument.Selection.EndOfLine()
+                _ApplicationObjects.DTE.ActiveDocument.Selection.CharLeft()
                 _ApplicationObjects.DTE.ActiveDocument.Selection.StartOfDocument(True)
             End If
         End While
@@ -743,8 +742,194 @@ Public Module HeaderTools
     End Sub
 
 
-    Public Sub FileCompiler()
+    ''' <summary>
+    ''' Compiles a .cpp file as it is, in each Beta or Final configuration of the PS3 or 360
+    ''' platforms, after listing its includes in the dump pane. Returns whether every configuration
+    ''' compiled; compileTime, compileOK and errors hold the last configuration's result.
+    ''' </summary>
+    Private Function CompileFile(ByVal vcFile As VCFile, ByVal dumpPane As EnvDTE.OutputWindowPane, ByRef totalCompileTime As Double, ByRef compileTime As Double, ByRef compileOK As Boolean, ByRef errors As String, ByRef ok As Integer, ByRef numFailed As Integer) As Boolean
+        Dim required As Boolean = True
+        Dim includes As String = ""
 
+        ' CountIncludes searches the active document's selection, so the whole file is selected.
+        OpenDocument(vcFile.FullPath)
+        _ApplicationObjects.DTE.ActiveDocument.Selection.StartOfDocument()
+        _ApplicationObjects.DTE.ActiveDocument.Selection.EndOfDocument(True)
+        dumpPane.OutputString(vbCr + vcFile.Name + " (" + CountIncludes(includes).ToString + " includes: " + includes + ")" + vbCr)
+
+        Dim vcFileConfigs As IVCCollection = CType(vcFile.FileConfigurations, IVCCollection)
+        Dim i As Integer
+        For i = 1 To vcFileConfigs.Count
+            Dim vcFileConfig As VCFileConfiguration = CType(vcFileConfigs.Item(i), VCFileConfiguration)
+
+            If IsValidHConfiguration(vcFileConfig, False) = True Then
+                dumpPane.OutputString(" " + vcFileConfig.Name + " ")
+                Dim ct As Double = CompileFileConifg(vcFileConfig)
+                If HasCompiled() And FileCompiled() Then
+                    dumpPane.OutputString("     ok   " + ct.ToString + "ms")
+                    dumpPane.OutputString(CompilerOutput())
+                    totalCompileTime = totalCompileTime + ct
+                    compileTime = ct
+                    compileOK = True
+                Else
+                    dumpPane.OutputString(" *failed* ")
+                    errors = CompilerOutput()
+                    dumpPane.OutputString(errors)
+                    required = False
+                    compileTime = Double.NaN
+                    compileOK = False
+                End If
+            End If
+        Next
+
+        dumpPane.OutputString("...compiled ")
+        If required Then
+            ok = ok + 1
+            dumpPane.OutputString("ok")
+        Else
+            numFailed = numFailed + 1
+            dumpPane.OutputString("failed")
+        End If
+
+        Return required
+    End Function
+
+    Public Sub FileCompiler()
+        Dim appName As String = "FileCompiler"
+        Dim fullAppName As String = "JalbeNix" + " - " + appName
+        Dim reportPane As EnvDTE.OutputWindowPane
+        Dim dumpPane As EnvDTE.OutputWindowPane
+
+        Try
+
+            If (_ApplicationObjects.DTE.Documents.Count > 0) Then
+                MsgBox("Close all open documents manually, this tool will now exit.", MsgBoxStyle.Information, fullAppName)
+                Exit Sub
+            End If
+
+            _ApplicationObjects.DTE.Documents.CloseAll(vsSaveChanges.vsSaveChangesYes)
+
+            Dim macroNetInfo As String = "Purpose : " + vbCr + _
+               "      - Compiles .cpp files in C++ project(s), each as it is, and times them." + vbCr + _
+               "Usage:    " + vbCr + _
+               "      - .cpp files that don't compile are displayed in the Solvitra Report Output Window, with their compile times." + vbCr + _
+               "      - Goto the Solvitra Dump output window to get detailed error messages and the includes of each file."
+
+            Dim divider As String = "=============================================================================================================================="
+            Dim space As String = "                                                                     "
+            Dim version As Single = 1.0
+            Dim fileSpacing As Integer = 30
+            Dim fileDisplayWidth As Integer = 4
+            Dim captionInfoString As String = fullAppName + " v" + version.ToString
+
+            Dim selection As MsgBoxResult = MsgBox(macroNetInfo, MsgBoxStyle.OkCancel, captionInfoString)
+            If selection = MsgBoxResult.Cancel Then Exit Sub
+
+            Dim numProjects As Integer = CType(_ApplicationObjects.DTE.Solution, EnvDTE.Solution).Projects.Count
+
+            Dim fileFilter As Boolean
+            Dim fileFilterString As String
+            Dim fileFilterStrings() As String
+            Dim projectId As Integer = 0
+            Dim totalOK As Integer = 0
+            Dim totalNumCompileFailures As Integer = 0
+            Dim totalFileCount As Integer = 0
+            Dim totalCompileTime As Double = 0
+            Dim userProjectList As String = "0 All projects" + space + vbCr
+            Dim processAllBySpacingTrick As Boolean = False
+
+            Dim showCompileFailures As Boolean = True
+            Dim showCompileOK As Boolean = False
+            Dim showCompileTimes As Boolean = True
+            Dim showProjList As Boolean = True
+            SetupPanes(dumpPane, reportPane, captionInfoString + vbCr + divider + vbCr)
+
+            reportPane.OutputString("This Solution " + CType(_ApplicationObjects.DTE.Solution, EnvDTE.Solution).FullName + " has " + numProjects.ToString + " projects" + vbCr)
+
+            HeaderTools.ShowProjList(showProjList, numProjects, space, userProjectList)
+            projectId = SelectProject(userProjectList, numProjects, reportPane)
+            If 0 = projectId Then
+                processAllBySpacingTrick = True
+            End If
+
+            reportPane.OutputString(userProjectList)
+
+            DoFileFilter(fileFilterString, fileFilter, fileFilterStrings, reportPane, space)
+
+            Dim i As Integer
+
+            For i = 1 To numProjects
+                If processAllBySpacingTrick Then
+                    projectId = i
+                End If
+
+                If (i = projectId) Then
+                    Dim vcProj As VCProject = CType(_ApplicationObjects.DTE.Solution.Projects.Item(projectId).Object, VCProject)
+                    Dim vcFiles As IVCCollection = CType(vcProj.Files, IVCCollection)
+                    Dim vcFile As VCFile
+                    Dim j As Integer
+                    Dim fileCount As Integer = 0
+                    Dim totalProjCompileTime As Double = 0
+                    Dim projNumCompileOK As Integer = 0
+                    Dim projNumCompileFailures As Integer = 0
+                    Dim validFile(vcFiles.Count) As Boolean
+                    Dim compileOK(vcFiles.Count) As Boolean
+                    Dim compileTime(vcFiles.Count) As Double
+                    Dim errors(vcFiles.Count) As String
+
+                    DisplayProjectName(vcProj, reportPane)
+                    ' The .cpp files passing the filter, as DetermineValidHeaderFiles selects headers:
+                    ' with the filter on, a file matching any of its tokens.
+                    For j = 1 To vcFiles.Count
+                        vcFile = CType(vcFiles.Item(j), VCFile)
+                        If fileFilter Then
+                            For Each filterString As String In fileFilterStrings
+                                validFile(j) = validFile(j) Or IsValidFile(vcFile.FullPath, False, fileFilter, filterString)
+                            Next
+                        Else
+                            validFile(j) = IsValidFile(vcFile.FullPath, False, False, "")
+                        End If
+                        If validFile(j) Then
+                            fileCount = fileCount + 1
+                        End If
+                    Next
+                    reportPane.OutputString(vbCr + fileCount.ToString + " .cpp files are to be processed" + vbCr)
+                    DisplayHeaders(vcFiles, validFile, dumpPane, fileSpacing, fileDisplayWidth)
+                    dumpPane.OutputString(vbCr + divider + vbCr)
+
+                    For j = 1 To vcFiles.Count
+                        _ApplicationObjects.DTE.Documents.CloseAll(vsSaveChanges.vsSaveChangesNo)
+                        vcFile = CType(vcFiles.Item(j), VCFile)
+                        Try
+                            If validFile(j) Then
+                                CompileFile(vcFile, dumpPane, totalProjCompileTime, compileTime(j), compileOK(j), errors(j), projNumCompileOK, projNumCompileFailures)
+                            End If
+                        Catch ex As System.Exception
+                            MsgBox("Skippable visual studio issue I think - it can't handle too many compilations running for some reason I have yet to understand." + ex.Message)
+                        End Try
+                    Next
+
+                    DisplayReport(vcFiles, validFile, showCompileFailures, showCompileOK, showCompileTimes, reportPane, dumpPane, divider, projNumCompileFailures, compileOK, fileSpacing, fileDisplayWidth, projNumCompileOK, compileTime, errors)
+
+                    totalOK = totalOK + projNumCompileOK
+                    totalNumCompileFailures = totalNumCompileFailures + projNumCompileFailures
+                    totalFileCount = totalFileCount + fileCount
+                    totalCompileTime = totalCompileTime + totalProjCompileTime
+
+                    PrintReport("PROJECT REPORT (" + vcProj.Name + ")", projNumCompileOK, fileCount, projNumCompileFailures, totalProjCompileTime, reportPane, False, fullAppName)
+                End If
+            Next
+
+            reportPane.OutputString(vbCr + divider + vbCr)
+            PrintReport("FINAL REPORT", totalOK, totalFileCount, totalNumCompileFailures, totalCompileTime, reportPane, True, fullAppName)
+            reportPane.OutputString(vbCr + "======================= END OF " + fullAppName + " =============================" + vbCr)
+            reportPane.Activate()
+
+            _ApplicationObjects.DTE.Documents.CloseAll(vsSaveChanges.vsSaveChangesNo)
+
+        Catch ex As Exception
+            MsgBox(ex.ToString(), MsgBoxStyle.Information, fullAppName)
+        End Try
     End Sub
 
     Public Sub ShowFileCodeModel()
@@ -1220,8 +1405,7 @@ Public Module HeaderTools
                                     End If
 
                                     _ApplicationObjects.DTE.ActiveDocument.Selection.StartOfLine()
-                                    _ApplicationObjects.DTE.ActiveDocument.Selection.LineUp()
-                                    _ApplicationObjects.DTE.ActiveDocument.Selection.EndOfLine()
+                                    _ApplicationObjects.DTE.ActiveDocument.Selection.CharLeft()
                                     _ApplicationObjects.DTE.ActiveDocument.Selection.StartOfDocument(True)
                                 End If
                             End While

@@ -364,6 +364,15 @@ Public Class TextSelection
         MoveTo(p, extend)
     End Sub
 
+    Public Sub CharLeft(ByVal extend As Boolean, ByVal count As Integer)
+        Dim p = Active.Offset
+        For i = 1 To count
+            If p >= 2 AndAlso Buffer.Text(p - 1) = ControlChars.Lf AndAlso Buffer.Text(p - 2) = ControlChars.Cr Then p -= 1
+            p -= 1
+        Next
+        MoveTo(p, extend)
+    End Sub
+
     Public Sub WordLeft(ByVal extend As Boolean, ByVal count As Integer)
         Dim p = Active.Offset
         For i = 1 To count
