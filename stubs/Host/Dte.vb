@@ -263,10 +263,6 @@ Public Class WindowList
         End If
         Return List(CInt(index) - 1)
     End Function
-
-    Public Function GetEnumerator() As IEnumerator
-        Return List.GetEnumerator()
-    End Function
 End Class
 
 ''' <summary>A document's window, or the Output window.</summary>
@@ -355,12 +351,6 @@ Public Class OutputWindowPanes
     Public Sub New(ByVal owner As OutputWindow)
         Me.Owner = owner
     End Sub
-
-    Public ReadOnly Property Count As Integer
-        Get
-            Return List.Count
-        End Get
-    End Property
 
     ''' <summary>A pane by its name, or by its place counted from 1; an unknown name throws.</summary>
     Public Function Item(ByVal index As Object) As OutputWindowPane
@@ -545,10 +535,6 @@ Public Class AddIns
             Return 0
         End Get
     End Property
-
-    Public Function Item(ByVal index As Object) As Object
-        Throw New ArgumentException("no add-in " & CStr(index))
-    End Function
 End Class
 
 ''' <summary>

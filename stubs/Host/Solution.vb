@@ -66,7 +66,7 @@ Public Class Project
         For Each item In xml.Descendants().Where(Function(e) (e.Name = ns + "ClCompile" OrElse e.Name = ns + "ClInclude") AndAlso e.Attribute("Include") IsNot Nothing)
             Dim excluded = configurations.Where(Function(c) item.Elements(ns + "ExcludedFromBuild").Any(
                 Function(x) x.Value.Trim().ToLower() = "true" AndAlso (x.Attribute("Condition") Is Nothing OrElse x.Attribute("Condition").Value.Contains("'" & c & "'"))))
-            VCProject.Files.List.Add(New VCFile(VCProject, Path.Combine(VCProject.ProjectDirectory, item.Attribute("Include").Value.Replace("\"c, "/"c)), excluded))
+            VCProject.Files.List.Add(New VCFile(VCProject, Path.GetFullPath(Path.Combine(VCProject.ProjectDirectory, item.Attribute("Include").Value.Replace("\"c, "/"c))), excluded))
         Next
     End Sub
 
@@ -76,13 +76,13 @@ Public Class Project
         End Get
     End Property
 
-    ''' <summary>The project's files, each under a filter item for each folder of its path.</summary>
+    ''' <summary>The project's files, each under a filter item for each folder of its path in the project.</summary>
     Public ReadOnly Property ProjectItems As ProjectItems
         Get
             Dim top As New ProjectItems()
             For Each file In VCProject.Files.List
                 Dim items = top
-                Dim folders = file.FullPath.Substring(VCProject.ProjectDirectory.Length).Split("/"c)
+                Dim folders = If(file.FullPath.StartsWith(VCProject.ProjectDirectory), file.FullPath.Substring(VCProject.ProjectDirectory.Length), file.Name).Split("/"c)
                 For Each folder In folders.Take(folders.Length - 1)
                     Dim filter = items.List.FirstOrDefault(Function(i) i.Name = folder AndAlso i.FullPath Is Nothing)
                     If filter Is Nothing Then
@@ -101,16 +101,6 @@ End Class
 <StandInFor(GetType(EnvDTE.ProjectItems))>
 Public Class ProjectItems
     Public ReadOnly List As New List(Of ProjectItem)
-
-    Public ReadOnly Property Count As Integer
-        Get
-            Return List.Count
-        End Get
-    End Property
-
-    Public Function Item(ByVal index As Object) As ProjectItem
-        Return List(CInt(index) - 1)
-    End Function
 
     Public Function GetEnumerator() As IEnumerator
         Return List.GetEnumerator()
@@ -225,10 +215,6 @@ Public Class VCCollection(Of T)
         End If
         Return List(CInt(index) - 1)
     End Function
-
-    Public Function GetEnumerator() As IEnumerator
-        Return List.GetEnumerator()
-    End Function
 End Class
 
 <StandInFor(GetType(Microsoft.VisualStudio.VCProjectEngine.VCFile))>
@@ -284,7 +270,7 @@ Public Class FileCodeModel
     ''' </summary>
     Public Sub New(ByVal text As String)
         text = Regex.Replace(text, "//[^\r\n]*|/\*.*?\*/|""(\\.|[^""\\])*""|'(\\.|[^'\\])*'|^[ \t]*#[^\r\n]*", " ", RegexOptions.Singleline Or RegexOptions.Multiline)
-        Dim file As New CodeElement("", "", EnvDTE.vsCMElement.vsCMElementNamespace)
+        Dim file As New CodeElement("", EnvDTE.vsCMElement.vsCMElementNamespace)
         ' One entry for each open brace: the element it opens, or Nothing for a block whose contents are skipped.
         Dim open As New Stack(Of CodeElement)
         open.Push(file)
@@ -309,12 +295,6 @@ End Class
 Public Class CodeElements
     Public ReadOnly List As New List(Of CodeElement)
 
-    Public ReadOnly Property Count As Integer
-        Get
-            Return List.Count
-        End Get
-    End Property
-
     Public Function GetEnumerator() As IEnumerator
         Return List.Select(Function(e) Wrap(e, e.Interfaces())).GetEnumerator()
     End Function
@@ -322,13 +302,11 @@ End Class
 
 ''' <summary>A namespace, class, struct, function or parameter, made the proxy of the interfaces of its kind.</summary>
 Public Class CodeElement
-    Public ReadOnly Property Name As String
     Public ReadOnly Property FullName As String
     Public ReadOnly Property Kind As EnvDTE.vsCMElement
     Public ReadOnly Property Members As New CodeElements()
 
-    Public Sub New(ByVal name As String, ByVal fullName As String, ByVal kind As EnvDTE.vsCMElement)
-        Me.Name = name
+    Public Sub New(ByVal fullName As String, ByVal kind As EnvDTE.vsCMElement)
         Me.FullName = fullName
         Me.Kind = kind
     End Sub
@@ -354,19 +332,16 @@ Public Class CodeElement
         header = Regex.Replace(header, "\b(public|private|protected)\s*:(?!:)", " ").Trim()
         Dim prefix = If(scope.FullName = "", "", scope.FullName & "::")
         Dim m = Regex.Match(header, "^namespace\s+(\w+)$")
-        If block AndAlso m.Success Then Return New CodeElement(m.Groups(1).Value, prefix & m.Groups(1).Value, EnvDTE.vsCMElement.vsCMElementNamespace)
+        If block AndAlso m.Success Then Return New CodeElement(prefix & m.Groups(1).Value, EnvDTE.vsCMElement.vsCMElementNamespace)
         m = Regex.Match(header, "^(?:template\s*<[^(]*>\s*)?(class|struct)\s+(?:\w+\s+)*(\w+)\s*(?::[^(]*)?$")
         If block AndAlso m.Success Then
-            Return New CodeElement(m.Groups(2).Value, prefix & m.Groups(2).Value,
-                                   If(m.Groups(1).Value = "class", EnvDTE.vsCMElement.vsCMElementClass, EnvDTE.vsCMElement.vsCMElementStruct))
+            Return New CodeElement(prefix & m.Groups(2).Value, If(m.Groups(1).Value = "class", EnvDTE.vsCMElement.vsCMElementClass, EnvDTE.vsCMElement.vsCMElementStruct))
         End If
         m = Regex.Match(header, "^([^=()]*?)(~?\w+(?:::~?\w+)*)\s*\(([^()]*)\)")
         If Not m.Success OrElse Regex.IsMatch(m.Groups(2).Value, "^(if|for|while|switch|return|sizeof)$") Then Return Nothing
-        Dim functionName = m.Groups(2).Value
-        Dim found As New CodeElement(functionName.Split({"::"}, StringSplitOptions.None).Last(), prefix & functionName, EnvDTE.vsCMElement.vsCMElementFunction)
+        Dim found As New CodeElement(prefix & m.Groups(2).Value, EnvDTE.vsCMElement.vsCMElementFunction)
         For Each parameter In m.Groups(3).Value.Split(","c).Select(Function(p) p.Split("="c)(0).Trim()).Where(Function(p) p <> "" AndAlso p <> "void")
-            Dim parameterName = Regex.Match(parameter, "(\w+)\s*(\[[^\]]*\])?$").Groups(1).Value
-            found.Members.List.Add(New CodeElement(parameterName, parameterName, EnvDTE.vsCMElement.vsCMElementParameter))
+            found.Members.List.Add(New CodeElement(Regex.Match(parameter, "(\w+)\s*(\[[^\]]*\])?$").Groups(1).Value, EnvDTE.vsCMElement.vsCMElementParameter))
         Next
         Return found
     End Function

@@ -253,11 +253,9 @@ End Class
 <StandInFor(GetType(EnvDTE.TextRange))>
 Public Class TextRange
     Public ReadOnly Property StartPoint As EditPoint
-    Public ReadOnly Property EndPoint As EditPoint
 
-    Public Sub New(ByVal startPoint As EditPoint, ByVal endPoint As EditPoint)
+    Public Sub New(ByVal startPoint As EditPoint)
         Me.StartPoint = startPoint
-        Me.EndPoint = endPoint
     End Sub
 End Class
 
@@ -327,7 +325,7 @@ Public Class TextSelection
 
     Public ReadOnly Property TextRanges As TextRanges
         Get
-            Return New TextRanges(New TextRange(New EditPoint(Buffer, First), New EditPoint(Buffer, Last)))
+            Return New TextRanges(New TextRange(New EditPoint(Buffer, First)))
         End Get
     End Property
 
