@@ -37,8 +37,9 @@ Public Class ProjectJobsTests
 
     <Fact>
     Public Sub HeaderCompilerReportsHeadersThatDoNotCompileAlone()
-        Dim folder = MakeSolution("src/mesh.h", "#include <vector>" & vbLf & "struct Mesh { std::vector<int> v; };", "src/broken.h", "struct Broken { Missing m; };", "src/main.cpp", "int main() { return 0; }")
-        Dim host = RunMacro("JalbeNix.HeaderTools.HeaderCompiler", {"OK", "1", ""}, "--solution", Path.Combine(folder, "Game.sln"))
+        Dim folder = MakeSolution("src/mesh.h", "#include <vector>" & vbLf & "struct Mesh { std::vector<int> v; };", "src/broken.h", "struct Broken { Missing m; };",
+                                  "src/skipped.h", "junk", "src/main.cpp", "int main() { return 0; }")
+        Dim host = RunMacro("JalbeNix.HeaderTools.HeaderCompiler", {"OK", "1", "MESH broken"}, "--solution", Path.Combine(folder, "Game.sln"))
         Dim report = host.OutputWindow.OutputWindowPanes.Item("Solvitra Report").Text
         Dim dump = host.OutputWindow.OutputWindowPanes.Item("Solvitra Dump").Text
         Assert.Contains("User chose project 1 Game", report)
@@ -50,7 +51,7 @@ Public Class ProjectJobsTests
         Assert.DoesNotContain("Debug|Win32", dump)
         Assert.Contains("Missing", dump)
         Assert.Equal(Path.Combine(folder, "Game.sln"), host.Solution.FullName)
-        Assert.Equal(3, Directory.GetFiles(Path.Combine(folder, "game/src")).Length)
+        Assert.Equal(4, Directory.GetFiles(Path.Combine(folder, "game/src")).Length)
     End Sub
 
     <Fact>
