@@ -100,10 +100,22 @@ Public Class TextBuffer
         Return If(Text.Contains(vbLf), vbLf, vbCr)
     End Function
 
+    ''' <summary>The offset one character on, a CR LF pair counting as one.</summary>
+    Public Function CharRight(ByVal p As Integer) As Integer
+        If p >= Text.Length Then Return p
+        Return p + If(Text(p) = ControlChars.Cr AndAlso p + 1 < Text.Length AndAlso Text(p + 1) = ControlChars.Lf, 2, 1)
+    End Function
+
+    ''' <summary>The offset one character back, a CR LF pair counting as one.</summary>
+    Public Function CharLeft(ByVal p As Integer) As Integer
+        If p <= 0 Then Return 0
+        Return p - If(Text(p - 1) = ControlChars.Lf AndAlso p >= 2 AndAlso Text(p - 2) = ControlChars.Cr, 2, 1)
+    End Function
+
     ''' <summary>Moves over the characters of one word: a run of letters, digits and "_", or of other signs, and the blanks after it.</summary>
     Public Function WordRight(ByVal p As Integer) As Integer
         If p >= Text.Length Then Return p
-        If IsBreak(p) Then Return p + If(Text(p) = ControlChars.Cr AndAlso p + 1 < Text.Length AndAlso Text(p + 1) = ControlChars.Lf, 2, 1)
+        If IsBreak(p) Then Return CharRight(p)
         Dim kind = CharKind(Text(p))
         While p < Text.Length AndAlso Not IsBreak(p) AndAlso CharKind(Text(p)) = kind
             p += 1
@@ -117,7 +129,7 @@ Public Class TextBuffer
     ''' <summary>Moves back over blanks and then one word, to the word's start.</summary>
     Public Function WordLeft(ByVal p As Integer) As Integer
         If p <= 0 Then Return 0
-        If IsBreak(p - 1) Then Return If(Text(p - 1) = ControlChars.Lf AndAlso p >= 2 AndAlso Text(p - 2) = ControlChars.Cr, p - 2, p - 1)
+        If IsBreak(p - 1) Then Return CharLeft(p)
         While p > 0 AndAlso CharKind(Text(p - 1)) = 0 AndAlso Not IsBreak(p - 1)
             p -= 1
         End While
@@ -353,38 +365,29 @@ Public Class TextSelection
         MoveTo(Buffer.OffsetOf(Active.Line + count, Active.LineCharOffset), extend)
     End Sub
 
-    Public Sub CharRight(ByVal extend As Boolean, ByVal count As Integer)
+    ''' <summary>Moves the active point count steps, each as the step function gives.</summary>
+    Private Sub Move(ByVal stepOnce As Func(Of Integer, Integer), ByVal extend As Boolean, ByVal count As Integer)
         Dim p = Active.Offset
         For i = 1 To count
-            If p < Buffer.Text.Length AndAlso Buffer.Text(p) = ControlChars.Cr AndAlso p + 1 < Buffer.Text.Length AndAlso Buffer.Text(p + 1) = ControlChars.Lf Then p += 1
-            p += 1
+            p = stepOnce(p)
         Next
         MoveTo(p, extend)
+    End Sub
+
+    Public Sub CharRight(ByVal extend As Boolean, ByVal count As Integer)
+        Move(AddressOf Buffer.CharRight, extend, count)
     End Sub
 
     Public Sub CharLeft(ByVal extend As Boolean, ByVal count As Integer)
-        Dim p = Active.Offset
-        For i = 1 To count
-            If p >= 2 AndAlso Buffer.Text(p - 1) = ControlChars.Lf AndAlso Buffer.Text(p - 2) = ControlChars.Cr Then p -= 1
-            p -= 1
-        Next
-        MoveTo(p, extend)
+        Move(AddressOf Buffer.CharLeft, extend, count)
     End Sub
 
     Public Sub WordLeft(ByVal extend As Boolean, ByVal count As Integer)
-        Dim p = Active.Offset
-        For i = 1 To count
-            p = Buffer.WordLeft(p)
-        Next
-        MoveTo(p, extend)
+        Move(AddressOf Buffer.WordLeft, extend, count)
     End Sub
 
     Public Sub WordRight(ByVal extend As Boolean, ByVal count As Integer)
-        Dim p = Active.Offset
-        For i = 1 To count
-            p = Buffer.WordRight(p)
-        Next
-        MoveTo(p, extend)
+        Move(AddressOf Buffer.WordRight, extend, count)
     End Sub
 
     Public Sub Collapse()
