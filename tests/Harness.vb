@@ -14,7 +14,7 @@ Public Module Harness
 
     ''' <summary>A new folder holding the given files, name then text.</summary>
     Public Function MakeFolder(ByVal ParamArray nameThenText As String()) As String
-        Dim folder = Path.Combine(Path.GetTempPath(), "macros" & Guid.NewGuid().ToString("N"))
+        Dim folder = Path.Combine(Path.GetTempPath(), "macros." & Guid.NewGuid().ToString("N"))
         Directory.CreateDirectory(folder)
         For i = 0 To nameThenText.Length - 1 Step 2
             Dim file = Path.Combine(folder, nameThenText(i))
@@ -45,8 +45,8 @@ Public Module Harness
                         answer = "OK"
                     End If
                     Dim button = box.Controls.OfType(Of Button)().FirstOrDefault(Function(b) b.Text.Replace("&", "") = answer)
-                    If button Is Nothing Then Throw New InvalidOperationException("no button " & answer & " in the box " & Dialogs.Last())
-                    button.PerformClick()
+                    ' A box without the expected button is closed, so a broken job fails its asserts instead of hanging.
+                    If button Is Nothing Then box.Close() Else button.PerformClick()
                 Next
             End Sub
         timer.Start()

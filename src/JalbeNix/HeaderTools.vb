@@ -652,10 +652,10 @@ Public Module HeaderTools
         Dim vcFiles As IVCCollection
         Dim filename As String = vcFile.FullPath   'temporary filename to compile
 
-        ' Temporary .cpp name: every '.' in the full path becomes '_', and dummyStr is appended.
+        ' Temporary .cpp name: every '.' in the file's name becomes '_', and dummyStr is appended.
         ' Example: C:\src\a.h with dummyStr "HeaderCompiler.cpp" becomes
         ' C:\src\a_hHeaderCompiler.cpp.
-        filename = filename.Replace(".", "_")
+        filename = Path.Combine(Path.GetDirectoryName(filename), Path.GetFileName(filename).Replace(".", "_"))
         filename = filename + dummyStr
         Dim vcFile1 As VCFile
         ' AddCppToProject leaves the new file as the active document. AddInclude and EraseFile
@@ -1416,11 +1416,11 @@ Public Module HeaderTools
 
                             dumpPane.OutputString(vbCr + "About to try to remove " + numZapIncludes.ToString + " includes" + vbCr)
 
-                            ' Temporary header name: every '.' in the full path becomes '_', and
+                            ' Temporary header name: every '.' in the file's name becomes '_', and
                             ' the tool name plus ".h" is appended. Example: C:\src\a.h becomes
                             ' C:\src\a_hHeaderIncludeZap.h, next to the original.
                             hDummyStr = vcFile.FullPath
-                            hDummyStr = hDummyStr.Replace(".", "_")
+                            hDummyStr = Path.Combine(Path.GetDirectoryName(hDummyStr), Path.GetFileName(hDummyStr).Replace(".", "_"))
                             hDummyStr = hDummyStr + appName + ".h"  'temporary filename to compile
 
                             Dim vcFile1 As VCFile
@@ -1573,7 +1573,7 @@ Public Module HeaderTools
                     dumpPane.OutputString(dummyHArray(i) + " DELETED" + vbCr)
                 End If
 
-                Dim zappedCpp As String = dummyHArray(i).Replace(".", "_") + appName + ".cpp"    'Delete the dummy cpp file
+                Dim zappedCpp As String = Path.Combine(Path.GetDirectoryName(dummyHArray(i)), Path.GetFileName(dummyHArray(i)).Replace(".", "_")) + appName + ".cpp"    'Delete the dummy cpp file
                 If File.Exists(zappedCpp) Then
                     File.Delete(zappedCpp)
                     dumpPane.OutputString(zappedCpp + " DELETED" + vbCr)
