@@ -12,15 +12,17 @@ Public Class EditorJobsTests
         Assert.Equal("alpha" & vbCrLf & "gamma" & vbCrLf & "zeta" & vbCrLf & "end" & vbCrLf, IO.File.ReadAllText(file))
         Assert.True(host.ActiveDocument.Undo())
         Assert.Equal("zeta" & vbCrLf & "alpha" & vbCrLf & "gamma" & vbCrLf & "end" & vbCrLf, host.ActiveDocument.TextDocument.Buffer.Text)
+        ' Without a document the macro fails, and its undo context is closed all the same.
+        Assert.False(RunMacro("JalbeNix.Misc.AlphabeticalSort", {}).UndoContext.IsOpen)
     End Sub
 
     <Fact>
     Public Sub AlphabeticalSortCountsAPartlySelectedLastLineAndLeavesOneLine()
         Dim file = Path.Combine(MakeFolder("list.txt", "b" & vbCrLf & "c" & vbCrLf & "a" & vbCrLf), "list.txt")
         RunMacro("JalbeNix.Misc.AlphabeticalSort", {}, "--open", file, "--select", "1,1,3,2")
-        Assert.StartsWith("a" & vbCrLf & "b" & vbCrLf & "c" & vbCrLf, IO.File.ReadAllText(file))
+        Assert.Equal("a" & vbCrLf & "b" & vbCrLf & "c" & vbCrLf, IO.File.ReadAllText(file))
         RunMacro("JalbeNix.Misc.AlphabeticalSort", {}, "--open", file, "--select", "2,1,2,2")
-        Assert.StartsWith("a" & vbCrLf & "b" & vbCrLf & "c" & vbCrLf, IO.File.ReadAllText(file))
+        Assert.Equal("a" & vbCrLf & "b" & vbCrLf & "c" & vbCrLf, IO.File.ReadAllText(file))
     End Sub
 
     <Fact>

@@ -12,53 +12,59 @@ Public Module Misc
     Public Sub AlphabeticalSort()
         ' Opening an undo context makes the whole delete and reinsert one undo step.
         DTE.UndoContext.Open("Sort alphabetically")
+        Try
+            Dim doc As EnvDTE.TextDocument = DirectCast(DTE.ActiveDocument.Object("TextDocument"), EnvDTE.TextDocument)
+            Dim sel As EnvDTE.TextSelection = doc.Selection
 
-        Dim doc As EnvDTE.TextDocument = DirectCast(DTE.ActiveDocument.Object("TextDocument"), EnvDTE.TextDocument)
-        Dim sel As EnvDTE.TextSelection = doc.Selection
+            ' The active point comes before the anchor when the selection was made upwards, so the
+            ' ends are swapped to keep sp as the top edge.
+            Dim l_cnt As Integer = sel.ActivePoint.Line - sel.AnchorPoint.Line
+            Dim sp, ep As EnvDTE.EditPoint
+            If l_cnt < 0 Then
+                l_cnt = -l_cnt
+                sp = sel.ActivePoint.CreateEditPoint()
+                ep = sel.AnchorPoint.CreateEditPoint()
+            Else
+                sp = sel.AnchorPoint.CreateEditPoint()
+                ep = sel.ActivePoint.CreateEditPoint()
+            End If
 
-        ' The active point comes before the anchor when the selection was made upwards, so the
-        ' ends are swapped to keep sp as the top edge.
-        Dim l_cnt As Integer = sel.ActivePoint.Line - sel.AnchorPoint.Line
-        Dim sp, ep As EnvDTE.EditPoint
-        If l_cnt < 0 Then
-            l_cnt = -l_cnt
-            sp = sel.ActivePoint.CreateEditPoint()
-            ep = sel.AnchorPoint.CreateEditPoint()
-        Else
-            sp = sel.AnchorPoint.CreateEditPoint()
-            ep = sel.ActivePoint.CreateEditPoint()
-        End If
+            sp.StartOfLine()
+            ' A partly selected last line is taken up to its end; its line break is not deleted, so
+            ' none is inserted after the last sorted line.
+            Dim lastBreak As String = vbCrLf
+            If Not ep.AtStartOfLine Then
+                ep.EndOfLine()
+                l_cnt = l_cnt + 1
+                lastBreak = ""
+            End If
 
-        sp.StartOfLine()
-        If Not ep.AtStartOfLine Then
-            ep.EndOfLine()
-            l_cnt = l_cnt + 1
-        End If
+            ' A single line has nothing to sort, but the undo context is still closed below, as it is
+            ' when anything here throws.
+            If l_cnt > 1 Then
+                Dim s_array(l_cnt - 1) As String
+                Dim l As Integer = 0
+                Do While (l < l_cnt)
+                    ' GetLines takes an exclusive end line, so each call reads exactly one line
+                    ' without its break.
+                    s_array(l) = sp.GetLines(sp.Line + l, sp.Line + l + 1)
+                    l = l + 1
+                Loop
 
-        ' A single line has nothing to sort, but the undo context is still closed below.
-        If l_cnt > 1 Then
-            Dim s_array(l_cnt - 1) As String
-            Dim l As Integer = 0
-            Do While (l < l_cnt)
-                ' GetLines takes an exclusive end line, so each call reads exactly one line
-                ' without its break.
-                s_array(l) = sp.GetLines(sp.Line + l, sp.Line + l + 1)
-                l = l + 1
-            Loop
+                ' The default string comparison is culture-sensitive, not ordinal.
+                Array.Sort(s_array)
+                sp.Delete(ep)
 
-            ' The default string comparison is culture-sensitive, not ordinal.
-            Array.Sort(s_array)
-            sp.Delete(ep)
-
-            l = 0
-            Do While (l < l_cnt)
-                sp.Insert(CStr(s_array.GetValue(l)))
-                sp.Insert(vbCrLf)
-                l = l + 1
-            Loop
-        End If
-
-        DTE.UndoContext.Close()
+                l = 0
+                Do While (l < l_cnt)
+                    sp.Insert(CStr(s_array.GetValue(l)))
+                    sp.Insert(If(l < l_cnt - 1, vbCrLf, lastBreak))
+                    l = l + 1
+                Loop
+            End If
+        Finally
+            DTE.UndoContext.Close()
+        End Try
     End Sub
 
     Private Function GetReportPane() As OutputWindowPane
