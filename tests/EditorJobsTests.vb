@@ -99,7 +99,7 @@ Public Class EditorJobsTests
     Public Sub NewPublicPropertyInsertsThePropertyAndItsField()
         Dim file = Path.Combine(MakeFolder("W.cs", ""), "W.cs")
         RunMacro("DotNet.CSharp.NewPublicProperty", {"Count", "int", "m_count"}, "--open", file)
-        Assert.Equal({"", "public int Count", "{", "get { return (m_count); }", "set { m_count = value; }", "}", "private int m_count"}, IO.File.ReadAllLines(file))
+        Assert.Equal({"", "public int Count", "{", "get { return (m_count); }", "set { m_count = value; }", "}", "private int m_count;"}, IO.File.ReadAllLines(file))
     End Sub
 
     <Fact>

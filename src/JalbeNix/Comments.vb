@@ -88,20 +88,21 @@ Public Module Comments
 
         ' All inserts are grouped so a single undo removes the whole header.
         _ApplicationObjects.DTE.UndoContext.Open("Function comment header", False)
+        Try
+            TDoc = CType(_ApplicationObjects.DTE.ActiveDocument.Object("TextDocument"), TextDocument)
+            Sel = TDoc.Selection
 
-        TDoc = CType(_ApplicationObjects.DTE.ActiveDocument.Object("TextDocument"), TextDocument)
-        Sel = TDoc.Selection
-
-        LineNum = Sel.ActivePoint.Line
-        If CommentFunctionAtLine(TDoc, LineNum) Then
-            ' The caret moved down with the function line, so one line up is the description line;
-            ' ending there puts the caret after its tab.
-            TDoc.Selection.LineUp(True, 1)
-            TDoc.Selection.Collapse()
-            TDoc.Selection.EndOfLine(False)
-        End If
-
-        _ApplicationObjects.DTE.UndoContext.Close()
+            LineNum = Sel.ActivePoint.Line
+            If CommentFunctionAtLine(TDoc, LineNum) Then
+                ' The caret moved down with the function line, so one line up is the description line;
+                ' ending there puts the caret after its tab.
+                TDoc.Selection.LineUp(True, 1)
+                TDoc.Selection.Collapse()
+                TDoc.Selection.EndOfLine(False)
+            End If
+        Finally
+            _ApplicationObjects.DTE.UndoContext.Close()
+        End Try
     End Sub
 
 
@@ -111,62 +112,63 @@ Public Module Comments
         Dim Filename As String
 
         _ApplicationObjects.DTE.UndoContext.Open("Source file comment header", False)
+        Try
+            TDoc = CType(_ApplicationObjects.DTE.ActiveDocument.Object("TextDocument"), TextDocument)
+            EDoc = TDoc.CreateEditPoint()
 
-        TDoc = CType(_ApplicationObjects.DTE.ActiveDocument.Object("TextDocument"), TextDocument)
-        EDoc = TDoc.CreateEditPoint()
+            Filename = TDoc.Parent.Name
 
-        Filename = TDoc.Parent.Name
+            EDoc.StartOfDocument()
+            EDoc.Insert("//")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// filename:")
+            EDoc.Insert(vbTab)
+            EDoc.Insert(Filename)
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// description:")
+            EDoc.Insert(vbTab & vbCrLf)
+            EDoc.Insert("//")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// --- Include Files ------------------------------------------------------------")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// C headers")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// Rage headers")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// Game headers")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// --- Defines ------------------------------------------------------------------")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// --- Constants ----------------------------------------------------------------")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// --- Structure/Class Definitions ----------------------------------------------")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// --- Globals ------------------------------------------------------------------")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// --- Static Globals -----------------------------------------------------------")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// --- Static class members -----------------------------------------------------")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// --- Code ---------------------------------------------------------------------")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert(vbCrLf)
 
-        EDoc.StartOfDocument()
-        EDoc.Insert("//")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// filename:")
-        EDoc.Insert(vbTab)
-        EDoc.Insert(Filename)
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// description:")
-        EDoc.Insert(vbTab & vbCrLf)
-        EDoc.Insert("//")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// --- Include Files ------------------------------------------------------------")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// C headers")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// Rage headers")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// Game headers")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// --- Defines ------------------------------------------------------------------")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// --- Constants ----------------------------------------------------------------")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// --- Structure/Class Definitions ----------------------------------------------")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// --- Globals ------------------------------------------------------------------")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// --- Static Globals -----------------------------------------------------------")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// --- Static class members -----------------------------------------------------")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// --- Code ---------------------------------------------------------------------")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert(vbCrLf)
-
-        TDoc.Selection.StartOfDocument(False)
-        TDoc.Selection.LineDown(True, 1)
-        TDoc.Selection.Collapse()
-        TDoc.Selection.EndOfLine(False)
-
-        _ApplicationObjects.DTE.UndoContext.Close()
+            TDoc.Selection.StartOfDocument(False)
+            TDoc.Selection.LineDown(True, 1)
+            TDoc.Selection.Collapse()
+            TDoc.Selection.EndOfLine(False)
+        Finally
+            _ApplicationObjects.DTE.UndoContext.Close()
+        End Try
     End Sub
 
 
@@ -177,65 +179,66 @@ Public Module Comments
         Dim HeaderDefine As String
 
         _ApplicationObjects.DTE.UndoContext.Open("Source file comment header", False)
+        Try
+            TDoc = CType(_ApplicationObjects.DTE.ActiveDocument.Object("TextDocument"), TextDocument)
+            EDoc = TDoc.CreateEditPoint()
 
-        TDoc = CType(_ApplicationObjects.DTE.ActiveDocument.Object("TextDocument"), TextDocument)
-        EDoc = TDoc.CreateEditPoint()
+            Filename = TDoc.Parent.Name
+            ' A name like "Foo.h" becomes "INC_FOO_H_".
+            HeaderDefine = "INC_" & Filename.ToUpper() & "_"
+            HeaderDefine = HeaderDefine.Replace(".", "_")
 
-        Filename = TDoc.Parent.Name
-        ' A name like "Foo.h" becomes "INC_FOO_H_".
-        HeaderDefine = "INC_" & Filename.ToUpper() & "_"
-        HeaderDefine = HeaderDefine.Replace(".", "_")
+            EDoc.StartOfDocument()
+            EDoc.Insert("//")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// filename:")
+            EDoc.Insert(vbTab)
+            EDoc.Insert(Filename)
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// description:")
+            EDoc.Insert(vbTab & vbCrLf)
+            EDoc.Insert("//")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("#ifndef " & HeaderDefine)
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("#define " & HeaderDefine)
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// --- Include Files ------------------------------------------------------------")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// C headers")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// Rage headers")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// Game headers")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// --- Defines ------------------------------------------------------------------")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// --- Constants ----------------------------------------------------------------")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// --- Structure/Class Definitions ----------------------------------------------")
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("// --- Globals ------------------------------------------------------------------")
+            EDoc.Insert(vbCrLf)
+            ' The file's existing text stays between the Globals section and the closing guard.
+            EDoc.EndOfDocument()
+            EDoc.Insert(vbCrLf)
+            EDoc.Insert("#endif // !" & HeaderDefine)
+            EDoc.Insert(vbCrLf)
 
-        EDoc.StartOfDocument()
-        EDoc.Insert("//")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// filename:")
-        EDoc.Insert(vbTab)
-        EDoc.Insert(Filename)
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// description:")
-        EDoc.Insert(vbTab & vbCrLf)
-        EDoc.Insert("//")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("#ifndef " & HeaderDefine)
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("#define " & HeaderDefine)
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// --- Include Files ------------------------------------------------------------")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// C headers")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// Rage headers")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// Game headers")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// --- Defines ------------------------------------------------------------------")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// --- Constants ----------------------------------------------------------------")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// --- Structure/Class Definitions ----------------------------------------------")
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("// --- Globals ------------------------------------------------------------------")
-        EDoc.Insert(vbCrLf)
-        ' The file's existing text stays between the Globals section and the closing guard.
-        EDoc.EndOfDocument()
-        EDoc.Insert(vbCrLf)
-        EDoc.Insert("#endif // !" & HeaderDefine)
-        EDoc.Insert(vbCrLf)
-
-        TDoc.Selection.StartOfDocument(False)
-        TDoc.Selection.LineDown(True, 1)
-        TDoc.Selection.Collapse()
-        TDoc.Selection.EndOfLine(False)
-
-        _ApplicationObjects.DTE.UndoContext.Close()
+            TDoc.Selection.StartOfDocument(False)
+            TDoc.Selection.LineDown(True, 1)
+            TDoc.Selection.Collapse()
+            TDoc.Selection.EndOfLine(False)
+        Finally
+            _ApplicationObjects.DTE.UndoContext.Close()
+        End Try
     End Sub
 
 End Module
