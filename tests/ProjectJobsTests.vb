@@ -18,7 +18,7 @@ Public Class ProjectJobsTests
 
     <Fact>
     Public Sub CompileUnityFileCompilesTheUnityFileThatIncludesTheActiveFile()
-        Dim folder = MakeSolution("src/mesh.cpp", "int mesh() { return 1; }", "_unity/game_unity.cpp", "#include ""../src/mesh.cpp""" & vbLf & "int broken = ;")
+        Dim folder = MakeSolution("src/mesh.cpp", "int mesh() { return 1; }", "build/game_unity.cpp", "#include ""../src/mesh.cpp""" & vbLf & "int broken = ;")
         Dim host = RunMacro("JalbeNix.CompileUnityFile.CompileUnityFile", {}, "--solution", Path.Combine(folder, "Game.sln"), "--open", Path.Combine(folder, "game/src/mesh.cpp"))
         Dim build = host.OutputWindow.OutputWindowPanes.Item("Build").Text
         Assert.Contains("game_unity.cpp:2:", build)

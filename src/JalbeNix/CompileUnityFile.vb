@@ -35,9 +35,9 @@ Namespace JalbeNix
         Private Sub Compile()
             Try
                 ' A compile request while a build is running throws; the catch reports that case
-                ' in the Build pane.
+                ' in the Build pane, and any other failure goes on to the caller's message box.
                 _ApplicationObjects.DTE.ExecuteCommand("Build.Compile")
-            Catch ex As Exception
+            Catch ex As Exception When _ApplicationObjects.DTE.Solution.SolutionBuild.BuildState = vsBuildState.vsBuildStateInProgress
                 Dim win As Window = _ApplicationObjects.DTE.Windows.Item(EnvDTE.Constants.vsWindowKindOutput)
                 Dim outWindow As OutputWindow = CType(win.Object, OutputWindow)
                 Dim buildPane As OutputWindowPane = outWindow.OutputWindowPanes.Item("Build")
@@ -60,8 +60,8 @@ Namespace JalbeNix
             Dim objProjectItem As ProjectItem
             Dim objProjectItems As ProjectItems
             For Each objProjectItem In projectItems
-                ' The search descends only into items whose names contain "_unity"; files under
-                ' other folders are never reached.
+                ' Only items whose names contain "_unity" are read, but the search descends into
+                ' every folder and filter, whatever its name.
                 If objProjectItem.Name.ToLower().Contains("_unity") Then
                     If objProjectItem.Name.ToLower().Contains("_unity") And objProjectItem.Name.ToLower().Contains(".cpp") Then
                         Dim filename As String = objProjectItem.FileNames(0)
@@ -76,10 +76,10 @@ Namespace JalbeNix
                         End If
                         sr.Close()
                     End If
-                    objProjectItems = objProjectItem.ProjectItems
-                    If objProjectItems IsNot Nothing Then
-                        NavigateProjectItems(objProjectItems, find, unity_filename)
-                    End If
+                End If
+                objProjectItems = objProjectItem.ProjectItems
+                If objProjectItems IsNot Nothing Then
+                    NavigateProjectItems(objProjectItems, find, unity_filename)
                 End If
             Next
         End Sub

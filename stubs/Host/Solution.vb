@@ -24,6 +24,12 @@ Public Class Solution
         Next
     End Sub
 
+    Public ReadOnly Property SolutionBuild As SolutionBuild
+        Get
+            Return New SolutionBuild(Host)
+        End Get
+    End Property
+
     ''' <summary>The project item of a file in a loaded project, or Nothing.</summary>
     Public Function FindItem(ByVal fullName As String) As ProjectItem
         For Each p In Projects.List
@@ -32,6 +38,22 @@ Public Class Solution
         Next
         Return Nothing
     End Function
+End Class
+
+''' <summary>In progress while a compile runs.</summary>
+<StandInFor(GetType(EnvDTE.SolutionBuild))>
+Public Class SolutionBuild
+    Private ReadOnly Host As Dte
+
+    Public Sub New(ByVal host As Dte)
+        Me.Host = host
+    End Sub
+
+    Public ReadOnly Property BuildState As EnvDTE.vsBuildState
+        Get
+            Return If(Host.Building, EnvDTE.vsBuildState.vsBuildStateInProgress, EnvDTE.vsBuildState.vsBuildStateDone)
+        End Get
+    End Property
 End Class
 
 <StandInFor(GetType(EnvDTE.Projects))>
