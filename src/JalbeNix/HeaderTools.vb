@@ -236,6 +236,8 @@ Public Module HeaderTools
                 End If
 
                 _ApplicationObjects.DTE.ActiveDocument.Selection.StartOfLine()
+                ' An include on the first line leaves no line above to search.
+                foundAll = (_ApplicationObjects.DTE.ActiveDocument.Selection.ActivePoint.Line = 1)
                 _ApplicationObjects.DTE.ActiveDocument.Selection.CharLeft()
                 _ApplicationObjects.DTE.ActiveDocument.Selection.StartOfDocument(True)
             End If
@@ -463,7 +465,7 @@ Public Module HeaderTools
 
             ' Repeatedly picks the largest unprinted time, giving a descending list in O(n²). Only
             ' compiled headers with a time above 0 are printed, because maxTime starts at 0 and
-            ' the test is strict. Failed headers hold NaN and are already excluded.
+            ' the test is strict. Failed headers are already excluded.
             For i = 1 To vcFiles.Count
                 Dim maxTime As Double = 0
                 Dim maxId As Integer = 0
@@ -648,6 +650,7 @@ Public Module HeaderTools
 
     Private Function CompileHeader(ByVal vcFile As VCFile, ByRef vcProj As VCProject, ByVal dummyStr As String, ByVal dumpPane As EnvDTE.OutputWindowPane, ByRef totalCompileTime As Integer, ByRef compileTime As Double, ByRef compileOK As Boolean, ByRef errors As String, ByRef required As Boolean, ByRef ok As Integer, ByRef numFailed As Integer) As Boolean
         required = True
+        compileOK = False
 
         Dim vcFiles As IVCCollection
         Dim filename As String = vcFile.FullPath   'temporary filename to compile
@@ -672,20 +675,19 @@ Public Module HeaderTools
             vcFileConfig = CType(vcFiles.Item(i), VCFileConfiguration)
 
             ' Only Beta or Final configurations of the PS3 or 360 platforms are compiled. If none
-            ' qualify, nothing is compiled, required stays True and the header is still counted as
-            ' ok.
+            ' qualify, nothing is compiled and the header counts as failed.
             If IsValidHConfiguration(vcFileConfig, False) = True Then
                 dumpPane.OutputString(" " + vcFileConfig.Name + " ")
                 Dim ct As Double = CompileFileConifg(vcFileConfig)
-                ' compileTime and compileOK are overwritten for each configuration, so they hold
-                ' the result of the last configuration compiled. required turns False if any
-                ' configuration fails and stays False for the rest of this call.
+                ' compileTime is overwritten for each configuration. required turns False if any
+                ' configuration fails and stays False for the rest of this call, and compileOK is
+                ' True only while every configuration so far has compiled.
                 If HasCompiled() Then
                     dumpPane.OutputString("     ok   " + ct.ToString + "ms")
                     dumpPane.OutputString(CompilerOutput())
                     totalCompileTime = totalCompileTime + ct
                     compileTime = ct
-                    compileOK = True
+                    compileOK = required
                 Else
                     dumpPane.OutputString(" *failed* ")
                     ' errors keeps only the output of the last failing configuration.
@@ -698,6 +700,7 @@ Public Module HeaderTools
             End If
 
         Next
+        required = compileOK
 
         ' EraseFile empties the editor buffer without saving it. The caller's CloseAll with
         ' vsSaveChangesNo then discards it.
@@ -744,12 +747,14 @@ Public Module HeaderTools
 
     ''' <summary>
     ''' Compiles a .cpp file as it is, in each Beta or Final configuration of the PS3 or 360
-    ''' platforms, after listing its includes in the dump pane. Returns whether every configuration
-    ''' compiled; compileTime, compileOK and errors hold the last configuration's result.
+    ''' platforms, after listing its includes in the dump pane. Returns whether at least one
+    ''' configuration was compiled and every one compiled, as compileOK tells too; compileTime and
+    ''' errors hold the last configuration's result.
     ''' </summary>
     Private Function CompileFile(ByVal vcFile As VCFile, ByVal dumpPane As EnvDTE.OutputWindowPane, ByRef totalCompileTime As Double, ByRef compileTime As Double, ByRef compileOK As Boolean, ByRef errors As String, ByRef ok As Integer, ByRef numFailed As Integer) As Boolean
         Dim required As Boolean = True
         Dim includes As String = ""
+        compileOK = False
 
         ' CountIncludes searches the active document's selection, so the whole file is selected.
         OpenDocument(vcFile.FullPath)
@@ -770,7 +775,7 @@ Public Module HeaderTools
                     dumpPane.OutputString(CompilerOutput())
                     totalCompileTime = totalCompileTime + ct
                     compileTime = ct
-                    compileOK = True
+                    compileOK = required
                 Else
                     dumpPane.OutputString(" *failed* ")
                     errors = CompilerOutput()
@@ -781,6 +786,7 @@ Public Module HeaderTools
                 End If
             End If
         Next
+        required = compileOK
 
         dumpPane.OutputString("...compiled ")
         If required Then
@@ -976,7 +982,7 @@ Public Module HeaderTools
 
     Private Sub DoFileFilter(ByRef fileFilterString As String, ByRef fileFilter As Boolean, ByRef fileFilterStrings() As String, ByRef reportPane As EnvDTE.OutputWindowPane, ByVal space As String)
         fileFilterString = InputBox("Enter Filenames To Target. (Optional) " + space + "      - Leave empty to process all." + space + "      - Case insensitive." + space + "      - No file extentsions required." + space + "      - Multiple files accepted.", "File Filter")
-        fileFilter = (fileFilterString <> "")
+        fileFilter = (fileFilterString.Trim() <> "")
         If fileFilter Then
             Dim i As Integer
             Dim strings() As String
@@ -985,7 +991,7 @@ Public Module HeaderTools
             reportPane.OutputString(vbCr + "User chose file filter = """ + fileFilterString + """" + vbCr)
             ' Tokens are split on single spaces. Empty tokens from repeated spaces fail the Length
             ' test and are dropped. Example: "render  audio" yields "render" and "audio".
-            ' fileFilterStrings stays Nothing when the filter is empty.
+            ' fileFilterStrings stays Nothing when the filter is empty or blank.
             strings = fileFilterString.Split(" "c)
             For i = 0 To strings.Length - 1
                 strings(i).Trim(" "c)
@@ -1405,6 +1411,8 @@ Public Module HeaderTools
                                     End If
 
                                     _ApplicationObjects.DTE.ActiveDocument.Selection.StartOfLine()
+                                    ' An include on the first line leaves no line above to search.
+                                    foundAll = (_ApplicationObjects.DTE.ActiveDocument.Selection.ActivePoint.Line = 1)
                                     _ApplicationObjects.DTE.ActiveDocument.Selection.CharLeft()
                                     _ApplicationObjects.DTE.ActiveDocument.Selection.StartOfDocument(True)
                                 End If

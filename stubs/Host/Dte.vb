@@ -391,8 +391,9 @@ Public Class OutputWindowPane
         End Get
     End Property
 
+    ''' <summary>Nothing, which reaches the host as a null string, writes nothing.</summary>
     Public Sub OutputString(ByVal text As String)
-        TextDocument.Buffer.Edit(Me.Text.Length, 0, text)
+        TextDocument.Buffer.Edit(Me.Text.Length, 0, If(text, ""))
     End Sub
 
     Public Sub Clear()

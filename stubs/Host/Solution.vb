@@ -77,7 +77,10 @@ Public Class Project
     Public ReadOnly Property Name As String
     Public ReadOnly Property VCProject As VCProject
 
-    ''' <summary>Reads the configurations, and the ClCompile and ClInclude files with the configurations that exclude them.</summary>
+    ''' <summary>
+    ''' Reads the configurations with the preprocessor definitions of their ItemDefinitionGroup, and
+    ''' the ClCompile and ClInclude files with the configurations that exclude them.
+    ''' </summary>
     Public Sub New(ByVal host As Dte, ByVal name As String, ByVal fileName As String)
         Me.Host = host
         Me.Name = name
@@ -85,6 +88,11 @@ Public Class Project
         Dim ns = xml.Root.Name.Namespace
         Dim configurations = xml.Descendants(ns + "ProjectConfiguration").Select(Function(c) c.Attribute("Include").Value).ToList()
         VCProject = New VCProject(Me, Path.GetDirectoryName(Path.GetFullPath(fileName)), configurations)
+        For Each c In configurations
+            VCProject.Defines(c) = xml.Descendants(ns + "ItemDefinitionGroup").Where(Function(g) g.Attribute("Condition") IsNot Nothing AndAlso g.Attribute("Condition").Value.Contains("'" & c & "'")).
+                SelectMany(Function(g) g.Descendants(ns + "PreprocessorDefinitions")).SelectMany(Function(d) d.Value.Split(";"c)).
+                Select(Function(d) d.Trim()).Where(Function(d) d <> "" AndAlso Not d.StartsWith("%(")).ToArray()
+        Next
         For Each item In xml.Descendants().Where(Function(e) (e.Name = ns + "ClCompile" OrElse e.Name = ns + "ClInclude") AndAlso e.Attribute("Include") IsNot Nothing)
             Dim excluded = configurations.Where(Function(c) item.Elements(ns + "ExcludedFromBuild").Any(
                 Function(x) x.Value.Trim().ToLower() = "true" AndAlso (x.Attribute("Condition") Is Nothing OrElse x.Attribute("Condition").Value.Contains("'" & c & "'"))))
@@ -163,6 +171,8 @@ End Class
 Public Class VCProject
     Public ReadOnly Project As Project
     Public ReadOnly Configurations As List(Of String)
+    ''' <summary>Each configuration's preprocessor definitions.</summary>
+    Public ReadOnly Defines As New Dictionary(Of String, String())
     Public ReadOnly Property ProjectDirectory As String
     Public ReadOnly Property Files As New VCCollection(Of VCFile)
 
@@ -190,10 +200,11 @@ Public Class VCProject
 
     ''' <summary>
     ''' Compiles a file as Visual Studio does: changed documents are saved and the Build pane is
-    ''' cleared first; g++ checks the file, and the pane gets its output and the closing count.
-    ''' A compile asked for while one runs throws.
+    ''' cleared first; g++ checks the file, with the configuration's definitions when one is given,
+    ''' and the pane gets its output and the closing count. A compile asked for while one runs
+    ''' throws.
     ''' </summary>
-    Public Sub Compile(ByVal fileName As String, ByVal wait As Boolean)
+    Public Sub Compile(ByVal fileName As String, ByVal wait As Boolean, Optional ByVal configuration As String = Nothing)
         Dim host = Project.Host
         If host.Building Then Throw New InvalidOperationException("A build is already running.")
         host.SaveChanged()
@@ -203,7 +214,8 @@ Public Class VCProject
         Dim work =
             Sub()
                 Try
-                    Dim gcc As New ProcessStartInfo("g++", "-fsyntax-only -I """ & ProjectDirectory & """ """ & fileName & """") With {
+                    Dim definitions = If(configuration Is Nothing, New String() {}, Defines(configuration)).Select(Function(d) " -D""" & d & """")
+                    Dim gcc As New ProcessStartInfo("g++", "-fsyntax-only" & String.Concat(definitions) & " -I """ & ProjectDirectory & """ """ & fileName & """") With {
                         .UseShellExecute = False, .RedirectStandardError = True}
                     Using compiler = Process.Start(gcc)
                         Dim output = compiler.StandardError.ReadToEnd()
@@ -278,7 +290,7 @@ Public Class VCFileConfiguration
     End Sub
 
     Public Sub Compile(ByVal forceBuild As Boolean, ByVal waitOnBuild As Boolean)
-        File.Project.Compile(File.FullPath, waitOnBuild)
+        File.Project.Compile(File.FullPath, waitOnBuild, Name)
     End Sub
 End Class
 
