@@ -88,14 +88,16 @@ Public Class Project
         Dim ns = xml.Root.Name.Namespace
         Dim configurations = xml.Descendants(ns + "ProjectConfiguration").Select(Function(c) c.Attribute("Include").Value).ToList()
         VCProject = New VCProject(Me, Path.GetDirectoryName(Path.GetFullPath(fileName)), configurations)
+        ' An element without a Condition applies to every configuration.
+        Dim appliesTo = Function(e As XElement, c As String) e.Attribute("Condition") Is Nothing OrElse e.Attribute("Condition").Value.Contains("'" & c & "'")
         For Each c In configurations
-            VCProject.Defines(c) = xml.Descendants(ns + "ItemDefinitionGroup").Where(Function(g) g.Attribute("Condition") IsNot Nothing AndAlso g.Attribute("Condition").Value.Contains("'" & c & "'")).
+            VCProject.Defines(c) = xml.Descendants(ns + "ItemDefinitionGroup").Where(Function(g) appliesTo(g, c)).
                 SelectMany(Function(g) g.Descendants(ns + "PreprocessorDefinitions")).SelectMany(Function(d) d.Value.Split(";"c)).
                 Select(Function(d) d.Trim()).Where(Function(d) d <> "" AndAlso Not d.StartsWith("%(")).ToArray()
         Next
         For Each item In xml.Descendants().Where(Function(e) (e.Name = ns + "ClCompile" OrElse e.Name = ns + "ClInclude") AndAlso e.Attribute("Include") IsNot Nothing)
             Dim excluded = configurations.Where(Function(c) item.Elements(ns + "ExcludedFromBuild").Any(
-                Function(x) x.Value.Trim().ToLower() = "true" AndAlso (x.Attribute("Condition") Is Nothing OrElse x.Attribute("Condition").Value.Contains("'" & c & "'"))))
+                Function(x) x.Value.Trim().ToLower() = "true" AndAlso appliesTo(x, c)))
             VCProject.Files.List.Add(New VCFile(VCProject, Path.GetFullPath(Path.Combine(VCProject.ProjectDirectory, item.Attribute("Include").Value.Replace("\"c, "/"c))), excluded))
         Next
     End Sub
