@@ -57,6 +57,9 @@ Public Class ProjectJobsTests
         Assert.Contains("Missing", dump)
         Assert.Equal(Path.Combine(folder, "Game.sln"), host.Solution.FullName)
         Assert.Equal(4, Directory.GetFiles(Path.Combine(folder, "game/src")).Length)
+        ' A filter whose only token holds a tab keeps no token, and matches as a whole.
+        host = RunMacro("JalbeNix.HeaderTools.HeaderCompiler", {"OK", "1", "mesh" & vbTab & "broken"}, "--solution", Path.Combine(folder, "Game.sln"))
+        Assert.Contains("FINAL REPORT : 0/0 headers compiled.(0 Failed)", host.OutputWindow.OutputWindowPanes.Item("Solvitra Report").Text)
     End Sub
 
     <Fact>

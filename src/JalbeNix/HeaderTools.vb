@@ -991,7 +991,10 @@ Public Module HeaderTools
             reportPane.OutputString(vbCr + "User chose file filter = """ + fileFilterString + """" + vbCr)
             ' Tokens are split on single spaces. Empty tokens from repeated spaces fail the Length
             ' test and are dropped. Example: "render  audio" yields "render" and "audio".
-            ' fileFilterStrings stays Nothing when the filter is empty or blank.
+            ' fileFilterStrings stays Nothing when the filter is empty or blank. It is empty when no
+            ' token is kept, as in "mesh<tab>audio"; DetermineValidHeaderFiles then matches the whole
+            ' filter string.
+            fileFilterStrings = New String() {}
             strings = fileFilterString.Split(" "c)
             For i = 0 To strings.Length - 1
                 strings(i).Trim(" "c)
