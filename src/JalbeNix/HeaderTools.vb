@@ -628,7 +628,7 @@ Public Module HeaderTools
         _ApplicationObjects.DTE.ActiveDocument.Selection.Text = ""
     End Function
 
-    Private Function CompileFileConifg(ByVal vcFileConfig As VCFileConfiguration) As Double
+    Private Function CompileFileConfig(ByVal vcFileConfig As VCFileConfiguration) As Double
         Dim t As Stopwatch = New Stopwatch
         Dim compileTime As Double
         Dim startTime As Double, endTime As Double
@@ -678,7 +678,7 @@ Public Module HeaderTools
             ' qualify, nothing is compiled and the header counts as failed.
             If IsValidHConfiguration(vcFileConfig, False) = True Then
                 dumpPane.OutputString(" " + vcFileConfig.Name + " ")
-                Dim ct As Double = CompileFileConifg(vcFileConfig)
+                Dim ct As Double = CompileFileConfig(vcFileConfig)
                 ' compileTime is overwritten for each configuration. required turns False if any
                 ' configuration fails and stays False for the rest of this call, and compileOK is
                 ' True only while every configuration so far has compiled.
@@ -769,7 +769,7 @@ Public Module HeaderTools
 
             If IsValidHConfiguration(vcFileConfig, False) = True Then
                 dumpPane.OutputString(" " + vcFileConfig.Name + " ")
-                Dim ct As Double = CompileFileConifg(vcFileConfig)
+                Dim ct As Double = CompileFileConfig(vcFileConfig)
                 If HasCompiled() And FileCompiled() Then
                     dumpPane.OutputString("     ok   " + ct.ToString + "ms")
                     dumpPane.OutputString(CompilerOutput())
