@@ -1107,8 +1107,8 @@ Public Module HeaderTools
                 End If
 
                 If (i = projectId) Then
-                    Dim validFile() As Boolean
-                    ReDim validFile(100)
+                    Dim compileOK() As Boolean
+                    ReDim compileOK(100)
                     Dim vcProj As VCProject = CType(_ApplicationObjects.DTE.Solution.Projects.Item(projectId).Object, VCProject)
                     Dim vcFiles As IVCCollection
                     Dim fileCount As Integer = 0
@@ -1119,7 +1119,7 @@ Public Module HeaderTools
                     Dim projNumCompileOK As Integer = 0
                     Dim projNumCompileFailures As Integer = 0
                     Dim k As Integer
-                    Dim compileOK() As Boolean
+                    Dim validFile() As Boolean
                     Dim required() As Boolean
                     Dim compileTime() As Double
                     Dim errors() As String
@@ -1128,24 +1128,22 @@ Public Module HeaderTools
                     ' ReDim x(Count) gives indexes 0 to Count, and files are addressed 1 to Count.
                     ' required starts as True for every file.
                     ReDim required(vcFiles.Count)
-                    ReDim compileOK(vcFiles.Count)
+                    ReDim validFile(vcFiles.Count)
 
                     For k = 1 To vcFiles.Count
                         required(k) = True
                     Next
 
-                    ReDim validFile(vcFiles.Count)
+                    ReDim compileOK(vcFiles.Count)
                     ReDim errors(vcFiles.Count)
                     ReDim compileTime(vcFiles.Count)
                     DisplayProjectName(vcProj, reportPane)
-                    ' The arrays swap roles here. compileOK() receives the header selection, and
-                    ' validFile() later receives each compile result through CompileHeader.
-                    ' DisplayHeaders and DisplayReport get them in the same swapped order, so each
-                    ' callee sees the meaning of its own parameter names. fileCount is the counter
-                    ' passed ByRef, so it ends equal to countHdrs.
-                    countHdrs = CType(DetermineValidHeaderFiles(vcFiles, compileOK, fileFilter, fileFilterString, fileCount, fileFilterStrings), Integer)
+                    ' validFile() receives the header selection, and compileOK() later receives
+                    ' each compile result through CompileHeader. fileCount is the counter passed
+                    ' ByRef, so it ends equal to countHdrs.
+                    countHdrs = CType(DetermineValidHeaderFiles(vcFiles, validFile, fileFilter, fileFilterString, fileCount, fileFilterStrings), Integer)
                     reportPane.OutputString(vbCr + countHdrs.ToString + " / " + fileCount.ToString + " header files are to be processed" + vbCr)
-                    DisplayHeaders(vcFiles, compileOK, dumpPane, fileSpacing, fileDisplayWidth)
+                    DisplayHeaders(vcFiles, validFile, dumpPane, fileSpacing, fileDisplayWidth)
                     dumpPane.OutputString(vbCr + divider + vbCr)
 
                     For j = 1 To vcFiles.Count
@@ -1157,15 +1155,15 @@ Public Module HeaderTools
                         ' A failure on one header is reported, and the loop moves on to the next
                         ' header.
                         Try
-                            If compileOK(j) Then
-                                CompileHeader(vcFile, vcProj, dummyStr, dumpPane, totalProjCompileTime, compileTime(j), validFile(j), errors(j), required(j), projNumCompileOK, projNumCompileFailures)
+                            If validFile(j) Then
+                                CompileHeader(vcFile, vcProj, dummyStr, dumpPane, totalProjCompileTime, compileTime(j), compileOK(j), errors(j), required(j), projNumCompileOK, projNumCompileFailures)
                             End If
                         Catch ex As System.Exception
                             MsgBox("Skippable visual studio issue I think - it can't handle too many compilations running for some reason I have yet to understand." + ex.Message)
                         End Try
                     Next
 
-                    DisplayReport(vcFiles, compileOK, showCompileFailures, showCompileOK, showCompileTimes, reportPane, dumpPane, divider, projNumCompileFailures, validFile, fileSpacing, fileDisplayWidth, projNumCompileOK, compileTime, errors)
+                    DisplayReport(vcFiles, validFile, showCompileFailures, showCompileOK, showCompileTimes, reportPane, dumpPane, divider, projNumCompileFailures, compileOK, fileSpacing, fileDisplayWidth, projNumCompileOK, compileTime, errors)
 
                     totalOK = totalOK + projNumCompileOK
                     totalNumCompileFailures = totalNumCompileFailures + projNumCompileFailures
@@ -1274,8 +1272,8 @@ Public Module HeaderTools
                 End If
 
                 If (i = projectId) Then
-                    Dim validFile() As Boolean
-                    ReDim validFile(100)
+                    Dim compileOK() As Boolean
+                    ReDim compileOK(100)
                     Dim vcProj As VCProject = CType(_ApplicationObjects.DTE.Solution.Projects.Item(projectId).Object, VCProject)
                     Dim vcFiles As IVCCollection
                     Dim fileCount As Integer = 0
@@ -1285,7 +1283,7 @@ Public Module HeaderTools
                     Dim projNumCompileOK As Integer = 0
                     Dim projNumCompileFailures As Integer = 0
                     Dim k As Integer
-                    Dim compileOK() As Boolean
+                    Dim validFile() As Boolean
                     Dim required() As Boolean
                     Dim compileTime() As Double
                     Dim l As Integer
@@ -1293,21 +1291,19 @@ Public Module HeaderTools
                     vcFiles = CType(vcProj.Files, IVCCollection)
 
                     ReDim required(vcFiles.Count)
-                    ReDim compileOK(vcFiles.Count)
+                    ReDim validFile(vcFiles.Count)
 
                     For k = 1 To vcFiles.Count
                         required(k) = True
                     Next
 
-                    ReDim validFile(vcFiles.Count)
+                    ReDim compileOK(vcFiles.Count)
                     ReDim errors(vcFiles.Count)
                     ReDim compileTime(vcFiles.Count)
                     DisplayProjectName(vcProj, reportPane)
-                    ' Same array swap as in HeaderCompiler: compileOK() marks selected headers and
-                    ' validFile() receives compile results.
-                    countHdrs = CType(DetermineValidHeaderFiles(vcFiles, compileOK, fileFilter, fileFilterString, fileCount, fileFilterStrings), Integer)
+                    countHdrs = CType(DetermineValidHeaderFiles(vcFiles, validFile, fileFilter, fileFilterString, fileCount, fileFilterStrings), Integer)
                     reportPane.OutputString(vbCr + countHdrs.ToString + " / " + fileCount.ToString + " header files are to be processed" + vbCr)
-                    DisplayHeaders(vcFiles, compileOK, dumpPane, fileSpacing, fileDisplayWidth)
+                    DisplayHeaders(vcFiles, validFile, dumpPane, fileSpacing, fileDisplayWidth)
                     dumpPane.OutputString(vbCr + divider + vbCr)
 
 
@@ -1319,8 +1315,8 @@ Public Module HeaderTools
                         result1 = False
 
                         Try
-                            If compileOK(j) Then
-                                result1 = CompileHeader(vcFile, vcProj, dummyStr, dumpPane, totalProjCompileTime, compileTime(j), validFile(j), errors(j), required(j), projNumCompileOK, projNumCompileFailures)
+                            If validFile(j) Then
+                                result1 = CompileHeader(vcFile, vcProj, dummyStr, dumpPane, totalProjCompileTime, compileTime(j), compileOK(j), errors(j), required(j), projNumCompileOK, projNumCompileFailures)
                                 If result1 = False Then
                                     ' A header that fails on its own stays selected, so pressing
                                     ' OK still sends it through the removal pass. Cancel ends the
@@ -1341,7 +1337,7 @@ Public Module HeaderTools
                     Next
 
                     For j = 1 To vcFiles.Count
-                        If compileOK(j) Then
+                        If validFile(j) Then
                             _ApplicationObjects.DTE.Documents.CloseAll(vsSaveChanges.vsSaveChangesNo)
                             Dim vcFile As VCFile
                             vcFile = CType(vcFiles.Item(j), VCFile)
@@ -1479,8 +1475,8 @@ Public Module HeaderTools
                                     Dim result2 As Boolean
                                     ' Each trial compile also adds to projNumCompileOK or
                                     ' projNumCompileFailures and to totalProjCompileTime. It
-                                    ' overwrites compileTime(j), validFile(j) and errors(j).
-                                    result2 = CompileHeader(vcFile1, vcProj, dummyStr, dumpPane, totalProjCompileTime, compileTime(j), validFile(j), errors(j), required(j), projNumCompileOK, projNumCompileFailures)
+                                    ' overwrites compileTime(j), compileOK(j) and errors(j).
+                                    result2 = CompileHeader(vcFile1, vcProj, dummyStr, dumpPane, totalProjCompileTime, compileTime(j), compileOK(j), errors(j), required(j), projNumCompileOK, projNumCompileFailures)
                                     If result2 Then
                                         dumpPane.OutputString(vbCr + zappedIncArray(l) + " seems to be NOT required" + vbCr)
                                         _ApplicationObjects.DTE.ItemOperations.OpenFile(vcFile1.FullPath, EnvDTE.Constants.vsViewKindPrimary)
@@ -1698,8 +1694,8 @@ Public Module HeaderTools
                 End If
 
                 If (i = projectId) Then
-                    Dim validFile() As Boolean
-                    ReDim validFile(100)
+                    Dim compileOK() As Boolean
+                    ReDim compileOK(100)
                     Dim vcProj As VCProject = CType(_ApplicationObjects.DTE.Solution.Projects.Item(projectId).Object, VCProject)
                     Dim vcFiles As IVCCollection
                     Dim fileCount As Integer = 0
@@ -1710,34 +1706,33 @@ Public Module HeaderTools
                     Dim projNumCompileOK As Integer = 0
                     Dim projNumCompileFailures As Integer = 0
                     Dim k As Integer
-                    Dim compileOK() As Boolean
+                    Dim validFile() As Boolean
                     Dim required() As Boolean
                     Dim compileTime() As Double
                     Dim errors() As String
                     vcFiles = CType(vcProj.Files, IVCCollection)
 
                     ReDim required(vcFiles.Count)
-                    ReDim compileOK(vcFiles.Count)
+                    ReDim validFile(vcFiles.Count)
 
                     For k = 1 To vcFiles.Count
                         required(k) = True
                     Next
 
-                    ReDim validFile(vcFiles.Count)
+                    ReDim compileOK(vcFiles.Count)
                     ReDim errors(vcFiles.Count)
                     ReDim compileTime(vcFiles.Count)
                     DisplayProjectName(vcProj, reportPane)
-                    ' Same array swap: compileOK() marks the selected headers to check.
-                    countHdrs = CType(DetermineValidHeaderFiles(vcFiles, compileOK, fileFilter, fileFilterString, fileCount, fileFilterStrings), Integer)
+                    countHdrs = CType(DetermineValidHeaderFiles(vcFiles, validFile, fileFilter, fileFilterString, fileCount, fileFilterStrings), Integer)
                     reportPane.OutputString(vbCr + countHdrs.ToString + " / " + fileCount.ToString + " header files are to be processed" + vbCr)
-                    DisplayHeaders(vcFiles, compileOK, dumpPane, fileSpacing, fileDisplayWidth)
+                    DisplayHeaders(vcFiles, validFile, dumpPane, fileSpacing, fileDisplayWidth)
                     dumpPane.OutputString(vbCr + divider + vbCr)
 
                     For j = 1 To vcFiles.Count
                         _ApplicationObjects.DTE.Documents.CloseAll(vsSaveChanges.vsSaveChangesNo)
                         vcFile = CType(vcFiles.Item(j), VCFile)
                         Try
-                            If compileOK(j) Then
+                            If validFile(j) Then
                                 _ApplicationObjects.DTE.ItemOperations.OpenFile(vcFile.FullPath, EnvDTE.Constants.vsViewKindPrimary)
                                 _ApplicationObjects.DTE.ActiveDocument.Selection.StartOfDocument()
                                 _ApplicationObjects.DTE.ActiveDocument.Selection.EndOfDocument(True)
