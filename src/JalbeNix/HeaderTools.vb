@@ -147,21 +147,17 @@ Public Module HeaderTools
         End If
     End Function
     Private Function CompilerOutput() As String
-        Dim window As EnvDTE.Window = _ApplicationObjects.DTE.Windows.Item(EnvDTE.Constants.vsWindowKindOutput)
-        Dim outputWindow As EnvDTE.OutputWindow = window.Object
-        Dim Dump As EnvDTE.OutputWindowPane = GetBuildPane()
-        Dump.TextDocument.Selection.SelectAll()
-        Return Dump.TextDocument.Selection.Text
+        Dim buildPane As EnvDTE.OutputWindowPane = GetBuildPane()
+        buildPane.TextDocument.Selection.SelectAll()
+        Return buildPane.TextDocument.Selection.Text
 
 
     End Function
     Private Function HasCompiled() As Boolean
-        Dim window As EnvDTE.Window = _ApplicationObjects.DTE.Windows.Item(EnvDTE.Constants.vsWindowKindOutput)
-        Dim outputWindow As EnvDTE.OutputWindow = window.Object
-        Dim Dump As EnvDTE.OutputWindowPane = GetBuildPane()
-        Dump.TextDocument.Selection.SelectAll()
+        Dim buildPane As EnvDTE.OutputWindowPane = GetBuildPane()
+        buildPane.TextDocument.Selection.SelectAll()
         Dim Str As String
-        Str = Dump.TextDocument.Selection.Text
+        Str = buildPane.TextDocument.Selection.Text
         ' This matches "0 error(s)" only when no digit comes before it, so "10 error(s)" does not
         ' count as success. The whole Build pane text is searched, and a match anywhere in it
         ' counts.
