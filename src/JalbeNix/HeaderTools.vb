@@ -827,7 +827,7 @@ Public Module HeaderTools
             Dim selection As MsgBoxResult = MsgBox(macroNetInfo, MsgBoxStyle.OkCancel, captionInfoString)
             If selection = MsgBoxResult.Cancel Then Exit Sub
 
-            Dim numProjects As Integer = CType(_ApplicationObjects.DTE.Solution, EnvDTE.Solution).Projects.Count
+            Dim numProjects As Integer = _ApplicationObjects.DTE.Solution.Projects.Count
 
             Dim fileFilter As Boolean
             Dim fileFilterString As String
@@ -846,7 +846,7 @@ Public Module HeaderTools
             Dim showProjList As Boolean = True
             SetupPanes(dumpPane, reportPane, captionInfoString + vbCr + divider + vbCr)
 
-            reportPane.OutputString("This Solution " + CType(_ApplicationObjects.DTE.Solution, EnvDTE.Solution).FullName + " has " + numProjects.ToString + " projects" + vbCr)
+            reportPane.OutputString("This Solution " + _ApplicationObjects.DTE.Solution.FullName + " has " + numProjects.ToString + " projects" + vbCr)
 
             HeaderTools.ShowProjList(showProjList, numProjects, space, userProjectList)
             projectId = SelectProject(userProjectList, numProjects, reportPane)
@@ -972,7 +972,7 @@ Public Module HeaderTools
         ElseIf TypeOf objCodeElement Is CodeFunction Then
             Dim objCodeFunction As CodeFunction
             objCodeFunction = objCodeElement
-            ShowCodeElements(CType(objCodeElement, CodeFunction).Parameters)
+            ShowCodeElements(objCodeFunction.Parameters)
         End If
     End Sub
 
@@ -1058,7 +1058,7 @@ Public Module HeaderTools
             Dim selection As MsgBoxResult = MsgBox(macroNetInfo, MsgBoxStyle.OkCancel, captionInfoString)
             If selection = MsgBoxResult.Cancel Then Exit Sub
 
-            Dim numProjects As Integer = CType(_ApplicationObjects.DTE.Solution, EnvDTE.Solution).Projects.Count
+            Dim numProjects As Integer = _ApplicationObjects.DTE.Solution.Projects.Count
 
             Dim dummyStr As String = appName + ".cpp"
 
@@ -1080,7 +1080,7 @@ Public Module HeaderTools
             Dim showProjList As Boolean = True
             SetupPanes(dumpPane, reportPane, captionInfoString + vbCr + divider + vbCr)
 
-            reportPane.OutputString("This Solution " + CType(_ApplicationObjects.DTE.Solution, EnvDTE.Solution).FullName + " has " + numProjects.ToString + " projects" + vbCr)
+            reportPane.OutputString("This Solution " + _ApplicationObjects.DTE.Solution.FullName + " has " + numProjects.ToString + " projects" + vbCr)
 
             HeaderTools.ShowProjList(showProjList, numProjects, space, userProjectList)
             projectId = SelectProject(userProjectList, numProjects, reportPane)
@@ -1217,7 +1217,7 @@ Public Module HeaderTools
                 Exit Sub
             End If
 
-            Dim numProjects As Integer = CType(_ApplicationObjects.DTE.Solution, EnvDTE.Solution).Projects.Count
+            Dim numProjects As Integer = _ApplicationObjects.DTE.Solution.Projects.Count
             Dim fileSpacing As Integer = 30
             Dim dummyStr As String = appName + ".cpp"
             Dim hDummyStr As String
@@ -1244,7 +1244,7 @@ Public Module HeaderTools
             Dim dumpPane As EnvDTE.OutputWindowPane
             SetupPanes(dumpPane, reportPane, captionInfoString + vbCr + divider + vbCr)
 
-            reportPane.OutputString("This Solution " + CType(_ApplicationObjects.DTE.Solution, EnvDTE.Solution).FullName + " has " + numProjects.ToString + " projects" + vbCr)
+            reportPane.OutputString("This Solution " + _ApplicationObjects.DTE.Solution.FullName + " has " + numProjects.ToString + " projects" + vbCr)
 
             HeaderTools.ShowProjList(showProjList, numProjects, space, userProjectList)
             projectId = SelectProject(userProjectList, numProjects, reportPane)
@@ -1648,7 +1648,7 @@ Public Module HeaderTools
             Dim selection As MsgBoxResult = MsgBox(macroNetInfo, MsgBoxStyle.OkCancel, captionInfoString)
             If selection = MsgBoxResult.Cancel Then Exit Sub
 
-            Dim numProjects As Integer = CType(_ApplicationObjects.DTE.Solution, EnvDTE.Solution).Projects.Count
+            Dim numProjects As Integer = _ApplicationObjects.DTE.Solution.Projects.Count
 
             Dim dummyStr As String = appName + ".cpp"
 
@@ -1670,7 +1670,7 @@ Public Module HeaderTools
             Dim showProjList As Boolean = True
             SetupPanes(dumpPane, reportPane, captionInfoString + vbCr + divider + vbCr)
 
-            reportPane.OutputString("This Solution " + CType(_ApplicationObjects.DTE.Solution, EnvDTE.Solution).FullName + " has " + numProjects.ToString + " projects" + vbCr)
+            reportPane.OutputString("This Solution " + _ApplicationObjects.DTE.Solution.FullName + " has " + numProjects.ToString + " projects" + vbCr)
 
             HeaderTools.ShowProjList(showProjList, numProjects, space, userProjectList)
             projectId = SelectProject(userProjectList, numProjects, reportPane)

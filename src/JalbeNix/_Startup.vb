@@ -25,7 +25,7 @@ Public Class _Startup
         m_VBHost = New Microsoft.VisualBasic.CompilerServices.HostServices()
         ' Once registered, Visual Basic library dialogs such as MsgBox ask this object for their
         ' owner window and caption.
-        Microsoft.VisualBasic.CompilerServices.HostServices.VBHost = CType(Me, Microsoft.VisualBasic.CompilerServices.IVbHost)
+        Microsoft.VisualBasic.CompilerServices.HostServices.VBHost = Me
     End Sub
 
     Public Function GetParentWindow() As System.Windows.Forms.IWin32Window Implements Microsoft.VisualBasic.CompilerServices.IVbHost.GetParentWindow
