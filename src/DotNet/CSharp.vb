@@ -17,9 +17,6 @@ Namespace DotNet
     ' Begin an undo context
     DTE.UndoContext.Open("C# File Header")
     Try
-      ' Get the current date and time from the system
-      Dim dt As Date = Date.Now
-
       ' need to get the username from the dte environment
       ' if it does not exist use default
       strUser = "Default User"

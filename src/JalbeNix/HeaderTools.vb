@@ -1166,8 +1166,7 @@ Public Module HeaderTools
                     totalHeaderCount = totalHeaderCount + fileCount
                     totalCompileTime = totalCompileTime + totalProjCompileTime
 
-                    Dim projName As String = vcProj.Name
-                    PrintReport("PROJECT REPORT (" + projName + ")", projNumCompileOK, fileCount, projNumCompileFailures, totalProjCompileTime, reportPane, False, fullAppName)
+                    PrintReport("PROJECT REPORT (" + vcProj.Name + ")", projNumCompileOK, fileCount, projNumCompileFailures, totalProjCompileTime, reportPane, False, fullAppName)
                 End If
             Next
 
