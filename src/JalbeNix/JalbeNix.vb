@@ -188,10 +188,10 @@ Public Module www
     End Function
 
     Private Function HTMLEditorSelection() As String
-        Dim doc As EnvDTE.HTMLWindow = DirectCast(DTE.ActiveDocument.ActiveWindow.Object, EnvDTE.HTMLWindow)
-        Dim sel As EnvDTE.TextWindow = DirectCast(doc.CurrentTabObject, EnvDTE.TextWindow)
+        Dim htmlWindow As EnvDTE.HTMLWindow = DirectCast(DTE.ActiveDocument.ActiveWindow.Object, EnvDTE.HTMLWindow)
+        Dim textWindow As EnvDTE.TextWindow = DirectCast(htmlWindow.CurrentTabObject, EnvDTE.TextWindow)
 
-        Return SelectionText(sel.Selection)
+        Return SelectionText(textWindow.Selection)
     End Function
 
     Private Function OutputWindowSelection() As String
